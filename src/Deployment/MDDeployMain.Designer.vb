@@ -3,6 +3,11 @@ Namespace Deployment
 Partial Class MDDeployMain
     Inherits UI.Windows.Forms.StandardForm
 
+    Public Sub New()
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+    End Sub
+
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

@@ -377,7 +377,7 @@ Namespace SQL
         ''' Joins the messages of the exception and all of its inner exceptions, outermost first,
         ''' with a bare CR between them. Nothing gives an empty string.
         ''' </summary>
-        Private Function GetMessagesFromException(ByVal ex As Exception) As String
+        Private Function CreateExceptionDetails(ByVal ex As Exception) As String
 
             Dim sb As New Text.StringBuilder(500)
             Dim innerEx As Exception = ex
@@ -399,14 +399,14 @@ Namespace SQL
         ''' </summary>
         Protected Overridable Sub OnPostDeployScriptExecutionStarted(ByVal sender As Object, ByVal e As EventArgs)
             If _SyncObj.InvokeRequired Then
-                _SyncObj.Invoke(New EventHandler(AddressOf OnPostDeployScriptExecutionStarted))
+                _SyncObj.Invoke(New EventHandler(AddressOf OnPostDeployScriptExecutionStarted), New Object() {sender, e})
                 Return
             End If
             RaiseEvent PostDeployScriptExecutionStarted(sender, e)
         End Sub
         Protected Overridable Sub OnPostDeployScriptExecutionCompleted(ByVal sender As Object, ByVal e As EventArgs)
             If _SyncObj.InvokeRequired Then
-                _SyncObj.Invoke(New EventHandler(AddressOf OnPostDeployScriptExecutionCompleted))
+                _SyncObj.Invoke(New EventHandler(AddressOf OnPostDeployScriptExecutionCompleted), New Object() {sender, e})
                 Return
             End If
             RaiseEvent PostDeployScriptExecutionCompleted(sender, e)
@@ -414,21 +414,21 @@ Namespace SQL
 
         Protected Overridable Sub OnPreDeployScriptExecutionStarted(ByVal sender As Object, ByVal e As EventArgs)
             If _SyncObj.InvokeRequired Then
-                _SyncObj.Invoke(New EventHandler(AddressOf OnPreDeployScriptExecutionStarted))
+                _SyncObj.Invoke(New EventHandler(AddressOf OnPreDeployScriptExecutionStarted), New Object() {sender, e})
                 Return
             End If
             RaiseEvent PreDeployScriptExecutionStarted(sender, e)
         End Sub
         Protected Overridable Sub OnPreAfterTableDeployScriptExecutionStarted(ByVal sender As Object, ByVal e As EventArgs)
             If _SyncObj.InvokeRequired Then
-                _SyncObj.Invoke(New EventHandler(AddressOf OnPreAfterTableDeployScriptExecutionStarted))
+                _SyncObj.Invoke(New EventHandler(AddressOf OnPreAfterTableDeployScriptExecutionStarted), New Object() {sender, e})
                 Return
             End If
             RaiseEvent PreAfterTableDeployScriptExecutionStarted(sender, e)
         End Sub
         Protected Overridable Sub OnPostAfterTableDeployScriptExecutionStarted(ByVal sender As Object, ByVal e As EventArgs)
             If _SyncObj.InvokeRequired Then
-                _SyncObj.Invoke(New EventHandler(AddressOf OnPostAfterTableDeployScriptExecutionStarted))
+                _SyncObj.Invoke(New EventHandler(AddressOf OnPostAfterTableDeployScriptExecutionStarted), New Object() {sender, e})
                 Return
             End If
             RaiseEvent PostAfterTableDeployScriptExecutionStarted(sender, e)
@@ -436,7 +436,7 @@ Namespace SQL
 
         Protected Overridable Sub OnPreDeployScriptExecutionCompleted(ByVal sender As Object, ByVal e As EventArgs)
             If _SyncObj.InvokeRequired Then
-                _SyncObj.Invoke(New EventHandler(AddressOf OnPreDeployScriptExecutionCompleted))
+                _SyncObj.Invoke(New EventHandler(AddressOf OnPreDeployScriptExecutionCompleted), New Object() {sender, e})
                 Return
             End If
             RaiseEvent PreDeployScriptExecutionCompleted(sender, e)

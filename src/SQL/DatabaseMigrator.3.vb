@@ -42,10 +42,10 @@ Namespace SQL
             ' throws OverflowException once a file, or the running total, passes Integer.MaxValue.
             For Each Pk As Integer In _DeployDataPKs
 
-                For Each File As String In IO.Directory.GetFiles(GetTemporaryFolder(), "DD_" & Pk & "*.bin")
+                For Each File As String In System.IO.Directory.GetFiles(GetTemporaryFolder(), "DD_" & Pk & "*.bin")
 
-                    Dim fs As New IO.FileStream(File, IO.FileMode.Open)
-                    Dim br As New IO.BinaryReader(fs)
+                    Dim fs As New System.IO.FileStream(File, System.IO.FileMode.Open)
+                    Dim br As New System.IO.BinaryReader(fs)
 
                     'increment max by number of rows for this file
                     _ProgressMax += CInt(br.ReadInt64)

@@ -32,8 +32,8 @@ Namespace SQL
       Dim relationShipRow As DataRow
       Dim fieldName As String
       Dim x As Integer
-      Dim br As IO.BinaryReader
-      Dim fs As IO.FileStream
+      Dim br As System.IO.BinaryReader
+      Dim fs As System.IO.FileStream
       Dim recordCount As Long
       Dim currentRecordCount As Integer = 0
       Dim length As Integer
@@ -235,11 +235,11 @@ Namespace SQL
       Next
 
       'open the file
-      fs = New IO.FileStream(FileName, IO.FileMode.Open)
+      fs = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
       ' ReadString expects strings with a length prefix, encoded in UTF-32. Fields must appear in
       ' the file in fld_rank order with the same types, or every later value is read from the
       ' wrong offset.
-      br = New IO.BinaryReader(fs, System.Text.Encoding.UTF32)
+      br = New System.IO.BinaryReader(fs, System.Text.Encoding.UTF32)
 
       'skip past first long for record count
       recordCount = br.ReadInt64
@@ -413,8 +413,8 @@ Namespace SQL
     ''' <param name="tableNameAndSchemaName">The table name and schema name is used to determine which schema to deploy the data to.</param>
     Private Function DeployUsingBulkInserts(ByVal fileName As String, ByVal tableName As String, ByVal tableNameAndSchemaName As String, ByVal fields As Generic.List(Of DBEFieldInfo)) As Integer
 
-      Dim Data As IO.BinaryReader
-      Dim fileStream As IO.FileStream
+      Dim Data As System.IO.BinaryReader
+      Dim fileStream As System.IO.FileStream
       Dim recordCount As Long
       Dim length As Integer
       Dim currentRecordCount As Integer = 0
@@ -428,8 +428,8 @@ Namespace SQL
       bulkInserter = New SqlBulkCopy(_ConnectionString & If(_ConnectionString.EndsWith(";"), String.Empty, ";") & "database=" & _Connection.Database & ";", SqlBulkCopyOptions.KeepIdentity)
 
       'open the file
-      fileStream = New IO.FileStream(fileName, IO.FileMode.Open)
-      Data = New IO.BinaryReader(fileStream, System.Text.Encoding.UTF32)
+      fileStream = New System.IO.FileStream(fileName, System.IO.FileMode.Open)
+      Data = New System.IO.BinaryReader(fileStream, System.Text.Encoding.UTF32)
 
       recordCount = Data.ReadInt64
 

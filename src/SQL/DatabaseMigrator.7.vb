@@ -1,5 +1,3 @@
-#If NET10_0_OR_GREATER Then
-
 Imports System.IO
 Imports System.Reflection
 Imports VelmeNex.ZennoRia.IO.Compression
@@ -12,22 +10,6 @@ Namespace SQL
 
   Partial Public Class DatabaseMigrator
     Implements IDisposable
-
-#Region " Private Vars "
-
-    Private _SQLServer As Server
-    Private _DatabasesDS As DataSet
-    Private _TablesDS As DataSet
-    Private _FieldsDS As DataSet
-    Private _HistoryDS As DataSet
-    Private _ProfileScriptsDS As DataSet
-    Private _TriggersDS As DataSet
-    Private _ViewsDS As DataSet
-    Private _ViewIndexesDS As DataSet
-    Private _Connection As SqlConnection
-    Private _DatabaseNames As Dictionary(Of String, String)
-
-#End Region
 
 #Region " Private Methods "
 
@@ -243,7 +225,7 @@ Namespace SQL
       ' DefaultView is shared by every script method. The filter and sort are set again each time,
       ' so an earlier setting never carries over. Sorting by sc_Priority runs lower priorities
       ' first.
-      ScriptsView.RowFilter = "sc_Type=" & CInt(DbDeployStep.PostDb).ToString
+      ScriptsView.RowFilter = "sc_Type=" & CInt(DBEScriptType.PostDb).ToString
       ScriptsView.Sort = "sc_Priority"
 
       ' The started and completed events fire even when no scripts match. Progress is reported
@@ -263,7 +245,7 @@ Namespace SQL
       OnPreDeployScriptExecutionStarted(Me, EventArgs.Empty)
 
       ScriptsView = _ProfileScriptsDS.Tables(0).DefaultView
-      ScriptsView.RowFilter = "sc_Type=" & CInt(DbDeployStep.PreDb).ToString
+      ScriptsView.RowFilter = "sc_Type=" & CInt(DBEScriptType.PreDb).ToString
       ScriptsView.Sort = "sc_Priority"
 
       If ScriptsView.Count > 0 Then
@@ -281,7 +263,7 @@ Namespace SQL
       OnPreAfterTableDeployScriptExecutionStarted(Me, EventArgs.Empty)
 
       ScriptsView = _ProfileScriptsDS.Tables(0).DefaultView
-      ScriptsView.RowFilter = "sc_Type=" & CInt(DbDeployStep.PostTable).ToString
+      ScriptsView.RowFilter = "sc_Type=" & CInt(DBEScriptType.PostTable).ToString
       ScriptsView.Sort = "sc_Priority"
 
       If ScriptsView.Count > 0 Then
@@ -304,7 +286,7 @@ Namespace SQL
       ScriptsView = _ProfileScriptsDS.Tables(0).DefaultView
       ' This overload also filters on sc_db_ToExecuteOn, so only scripts for this one database
       ' run.
-      ScriptsView.RowFilter = "sc_Type=" & CInt(DbDeployStep.PreDb).ToString & " AND sc_db_ToExecuteOn=" & dbInfo.db_pk.ToString
+      ScriptsView.RowFilter = "sc_Type=" & CInt(DBEScriptType.PreDb).ToString & " AND sc_db_ToExecuteOn=" & dbInfo.db_pk.ToString
       ScriptsView.Sort = "sc_Priority"
 
       If ScriptsView.Count > 0 Then
@@ -475,7 +457,7 @@ Namespace SQL
 
       ' Only the first matching deletion record is used, even if several exist for the same key
       ' and type.
-      data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DatabaseHistoryType.Deletion).ToString & " AND dbh_type=" & CInt(ObjectType).ToString)
+      data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_type=" & CInt(ObjectType).ToString)
 
       If data.Length > 0 Then
         DbInfo = New HistoryInfo(data(0))
@@ -543,7 +525,7 @@ Namespace SQL
 
       Select Case ObjectType
         Case DBEObjectType.Database
-          data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DatabaseHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Database).ToString)
+          data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Database).ToString)
 
           ' Rename records are tried in row order, and the first old name that still exists on the
           ' server wins.
@@ -559,7 +541,7 @@ Namespace SQL
           If Dbh IsNot Nothing Then
             ' The parent key is part of the filter, so a rename recorded under a different
             ' database is never matched.
-            data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DatabaseHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Table).ToString & " AND dbh_typeparentpk=" & ParentPK.ToString)
+            data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Table).ToString & " AND dbh_typeparentpk=" & ParentPK.ToString)
 
             For Each dataRow As DataRow In data
               DbInfo = New HistoryInfo(dataRow)
@@ -583,7 +565,7 @@ Namespace SQL
         Case DBEObjectType.Column
           Table = FindTable(ParentPK)
           If Table IsNot Nothing Then
-            data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DatabaseHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Column).ToString & " AND dbh_typeparentpk=" & ParentPK.ToString)
+            data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Column).ToString & " AND dbh_typeparentpk=" & ParentPK.ToString)
 
             For Each dataRow As DataRow In data
               DbInfo = New HistoryInfo(dataRow)
@@ -621,5 +603,3 @@ Namespace SQL
   End Class
 
 End Namespace
-
-#End If

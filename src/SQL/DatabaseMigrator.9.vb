@@ -112,7 +112,7 @@ Partial Public Class DatabaseMigrator
         Return fgVerified
     End Function
 
-    Private Function VerifyColumn(ByVal Col As Smo.Column, ByVal ColInfo As FieldInfo, ByVal PropertiesRow As Data.DataRow) As Boolean
+    Private Function VerifyColumn(ByVal Col As Smo.Column, ByVal ColInfo As FieldInfo, ByVal PropertiesRow As System.Data.DataRow) As Boolean
 
 #Region "Declarations"
         Dim ct As SqlDbType
@@ -333,7 +333,7 @@ Partial Public Class DatabaseMigrator
 #End Region
 
         'Get column property information about this column to get its data type.
-        Dim colPropDS As Data.DataTable = Me.GetFieldProperties(Tbl.Parent.Name, Tbl.Name, Tbl.Schema)
+        Dim colPropDS As System.Data.DataTable = Me.GetFieldProperties(Tbl.Parent.Name, Tbl.Name, Tbl.Schema)
 
         ' Fields are walked in fld_rank order, so missing columns are appended in that order.
         For Each drField In _FieldsDS.Tables(0).Select("fld_tbl_pk=" & TblInfo.tbl_pk, "fld_rank")
@@ -379,7 +379,7 @@ Partial Public Class DatabaseMigrator
 
         'Now, lets iterate through the deleted columns in the history, and find any columns still on the table that should have
         'been removed from the table.
-        For Each drHistory In _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(HistoryType.Deleted).ToString() & " AND dbh_type=" & CInt(DBEObjectType.Column).ToString() & " AND dbh_typeparentpk=" & TblInfo.tbl_pk)
+        For Each drHistory In _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString() & " AND dbh_type=" & CInt(DBEObjectType.Column).ToString() & " AND dbh_typeparentpk=" & TblInfo.tbl_pk)
             'Get the information in the history record.
             histInfo = New HistoryInfo(drHistory)
 
@@ -450,10 +450,10 @@ Partial Public Class DatabaseMigrator
         'fields that are missing.
         Dim fieldName As String
         Dim idxField As IndexFieldInfo
-        Dim drIndexField As Data.DataRow
+        Dim drIndexField As System.Data.DataRow
         Dim fldInfo As FieldInfo
-        Dim drField As Data.DataRow
-        Dim idf_fields As Data.DataRow()
+        Dim drField As System.Data.DataRow
+        Dim idf_fields As System.Data.DataRow()
         idf_fields = Me._IndexFieldsDS.Tables(0).Select("idf_idx_pk=" & IdxInfo.idx_pk.ToString())
         For Each drIndexField In idf_fields
 
@@ -688,8 +688,8 @@ Partial Public Class DatabaseMigrator
         'fields that are missing.
         Dim fieldName As String
         Dim idxField As ViewIndexFieldInfo
-        Dim drIndexField As Data.DataRow
-        Dim idf_fields As Data.DataRow()
+        Dim drIndexField As System.Data.DataRow
+        Dim idf_fields As System.Data.DataRow()
         idf_fields = Me._ViewIndexFieldsDS.Tables(0).Select("vidf_vidx_pk=" & VidxInfo.vidx_pk.ToString())
         For Each drIndexField In idf_fields
 

@@ -156,7 +156,7 @@ Namespace SQL
 		Private _DatabaseNames As Dictionary(Of String, String)
 
 		Private _EnableLogging As Boolean = False
-		Private _LogFile As IO.FileStream
+		Private _LogFile As System.IO.FileStream
 		Private _LogFileWriter As StreamWriter
 		Private _LogFilePathAndFileName As String = ""
 
