@@ -819,7 +819,7 @@ Namespace SQL
             Try
                 'in a try block...set the database (and scripter will auto restore since its an 
                 'external variable)
-                _Connection.ChangeDatabase(DirectCast(Idx.Parent, Smo.Table).Parent.Name)
+                _Connection.ChangeDatabase(DirectCast(Idx.Parent, Smo.TableViewBase).Parent.Name)
 
                 Dim ix As String
                 For Each ix In Idx.Script

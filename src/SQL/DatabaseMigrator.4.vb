@@ -469,7 +469,7 @@ Partial Public Class DatabaseMigrator
         Dim tmpDR As DataRow
         Dim tmpIdxCol As IndexedColumn
 
-        For Each tmpDR In _ViewIndexFieldsDS.Tables(0).Select("vidf_vidx_pk=" & VidxInfo.vidx_pk.ToString)
+        For Each tmpDR In _ViewIndexFieldsDS.Tables(0).Select("idf_vidx_pk=" & VidxInfo.vidx_pk.ToString)
             tmpVidxFldInfo = New ViewIndexFieldInfo(tmpDR)
             ' View index columns carry their field name directly, so no field lookup is needed.
             tmpIdxCol = New IndexedColumn(Idx, tmpVidxFldInfo.idf_fieldname, (tmpVidxFldInfo.idf_direction = IndexOrder.Descending))

@@ -647,8 +647,30 @@ Namespace SQL
     ''' <param name="DeployDataRow">The current DeployDataRow from the DataSet</param>
     ''' <remarks></remarks>
     Private Sub DeployDataXML(ByVal DeployDataRow As DataRow)
+      Dim ddInfo As New DeploymentDataInfo(DeployDataRow)
+      Dim dbInfo As New DatabaseInfo(_DatabasesDS.Tables(0).Select("db_pk=" & ddInfo.dd_database.ToString)(0), _DatabaseNames)
+      Dim rows As DataSet = Nothing
+      Dim bulkInserter As SqlBulkCopy
 
+      _Connection.ChangeDatabase(dbInfo.db_name)
 
+      ' The set's table and its child levels are found as DeployDataSQL finds them. Each one's rows
+      ' come as DataSet XML beside the data files, e.g. DD_7_Orders.xml.
+      For Each cdi As DBEChildTableInfo In GetChildTablePKs(ddInfo.dd_table, 0, ddInfo.dd_childlevels, ddInfo.dd_fld_IfExistsField)
+        CreateDataSetFromXML(rows, GetTemporaryFolder() & "DD_" & ddInfo.dd_pk.ToString & "_" & cdi.Name & ".xml")
+
+        DDInitialProgressReport(cdi.Name, GetProgressPercent(False, 1))
+
+        bulkInserter = New SqlBulkCopy(_ConnectionString & If(_ConnectionString.EndsWith(";"), String.Empty, ";") & "database=" & _Connection.Database & ";", SqlBulkCopyOptions.KeepIdentity)
+        bulkInserter.DestinationTableName = cdi.NameAndSchema
+        For Each dcColumn As DataColumn In rows.Tables(0).Columns
+          bulkInserter.ColumnMappings.Add(dcColumn.ColumnName, dcColumn.ColumnName)
+        Next
+        bulkInserter.WriteToServer(rows.Tables(0).Select())
+        bulkInserter.Close()
+
+        DDTableComplete(cdi.Name, rows.Tables(0).Rows.Count, GetProgressPercent(True, rows.Tables(0).Rows.Count Mod 100))
+      Next
     End Sub
 
     ''' <summary>

@@ -428,9 +428,10 @@ Namespace SQL
                 indexes.Add(ii.idx_name)
             Next
 
-            'Indexes that are not on the profile are left in place
+            'Find out which indexes need to be dropped
             For Each idx In IdxParent.Indexes
                 If Not indexes.Contains(idx.Name) Then
+                    indexesToDrop.Add(idx)
                 End If
             Next
 

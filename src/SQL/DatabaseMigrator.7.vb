@@ -117,6 +117,13 @@ Namespace SQL
         RelatedIndexNames.Add(vidxInfo.vidx_name)
       Next
 
+      'Iterate over all indexes on the view. Verify each index is in the list of indexes it should have. If not, delete it.
+      For Each currentIndex As Index In IdxParent.Indexes
+        If RelatedIndexNames.Contains(currentIndex.Name) = False Then
+          IndexesToDelete.Add(currentIndex)
+        End If
+      Next
+
       'Delete the unknown indexes
       For Each DeleteIndex In IndexesToDelete
         DropSmoObject(DeleteIndex, DeleteIndex.Name, DBEObjectType.Index)

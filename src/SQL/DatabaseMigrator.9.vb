@@ -690,7 +690,7 @@ Partial Public Class DatabaseMigrator
         Dim idxField As ViewIndexFieldInfo
         Dim drIndexField As System.Data.DataRow
         Dim idf_fields As System.Data.DataRow()
-        idf_fields = Me._ViewIndexFieldsDS.Tables(0).Select("vidf_vidx_pk=" & VidxInfo.vidx_pk.ToString())
+        idf_fields = Me._ViewIndexFieldsDS.Tables(0).Select("idf_vidx_pk=" & VidxInfo.vidx_pk.ToString())
         For Each drIndexField In idf_fields
 
             'Get the information for the passed in index.
