@@ -42,7 +42,7 @@ Namespace SQL
             ' throws OverflowException once a file, or the running total, passes Integer.MaxValue.
             For Each Pk As Integer In _DeployDataPKs
 
-                For Each File As String In System.IO.Directory.GetFiles(GetTemporaryFolder(), "DD_" & Pk & "*.bin")
+                For Each File As String In System.IO.Directory.GetFiles(GetTemporaryFolder(), "DD_" & Pk & "_*.bin")
 
                     Dim fs As New System.IO.FileStream(File, System.IO.FileMode.Open)
                     Dim br As New System.IO.BinaryReader(fs)
