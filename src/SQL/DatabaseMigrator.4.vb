@@ -283,6 +283,7 @@ Partial Public Class DatabaseMigrator
             ' Now Create the Trigger
             Dim insCmd As New SqlCommand(info.ToCreateString(triggerParent, IsSqlServer2005()), _Connection)
             insCmd.ExecuteNonQuery()
+            CreateSucceeded(DBEObjectType.Trigger, info.tr_Name, GetProgressPercent(True, 1), False)
 
         Catch ex As Exception
             RaiseError("Error Creating Trigger", "An error occurred while creating the Trigger [" & info.tr_Name & "].", GetProgressPercent(False, 1), _

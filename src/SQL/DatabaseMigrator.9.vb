@@ -259,9 +259,9 @@ Partial Public Class DatabaseMigrator
             'Drop the column and re-create it at the same position.
             DropSmoObject(Col, Col.Name, DBEObjectType.Column)
             Col = CreateSmoColumn(myParentTable, ColInfo)
-            ' Adding at colID puts the new column back at the position of the old one instead of
-            ' appending it.
-            myParentTable.Columns.Add(Col, colID)
+            ' The ID is 1-based and the collection 0-based, so adding at colID - 1 puts the new column
+            ' back at the position of the old one instead of appending it.
+            myParentTable.Columns.Add(Col, colID - 1)
             CreateSmoObject(Col, Col.Name, DBEObjectType.Column)
             ' The rebuilt column comes straight from the dictionary, so it is reported as
             ' verified.
@@ -301,8 +301,10 @@ Partial Public Class DatabaseMigrator
                     Col.DefaultConstraint.Drop()
                     Col.Refresh()
 
-                    ' The result of this second pass is not used; colVerified keeps the value from
-                    ' the first pass.
+                    ' The server's default is gone now, so the second pass adds the dictionary's
+                    ' default again. Its result is not used; colVerified keeps the value from the
+                    ' first pass.
+                    PropertiesRow.Item("DefaultText") = DBNull.Value
                     VerifyColumn(Col, ColInfo, PropertiesRow)
                 End If
             End If
