@@ -4,6 +4,8 @@ Imports System.Threading
 Imports Microsoft.SqlServer.Management.Common
 Imports Microsoft.SqlServer.Management.Smo
 Imports VelmeNex.ZennoRia.DBEngine.SQL
+Imports VelmeNex.ZennoRia.DBEngine.Deployment
+Imports VelmeNex.ZennoRia.Messaging
 
 ' The deployments share DatabaseMigrator's temporary folder, so the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -133,3 +135,69 @@ Public Class InlineSync
         Return method.DynamicInvoke(args)
     End Function
 End Class
+
+''' <summary>
+''' Drives the wizard as a user would. Dialogs the wizard shows modally are handled by a timer,
+''' which runs inside their message loop.
+''' </summary>
+Public Module WizardSupport
+
+    ''' <summary>The wizard on the package, shown on its first page.</summary>
+    Public Function OpenWizard(package As String, Optional password As String = "secret") As MDDeployMain
+        Dim wizard As New MDDeployMain(package, password)
+        wizard.Show()
+        Application.DoEvents()
+        Return wizard
+    End Function
+
+    ''' <summary>
+    ''' Runs action; every open form of type T that shows up meanwhile is handed to handle, which
+    ''' returns True once it is done with that form (the handler closes it when it should go).
+    ''' </summary>
+    Public Sub WhileShowing(Of T As Form)(action As Action, handle As Func(Of T, Boolean))
+        Dim handled As New List(Of Form)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each open As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                       If TypeOf open Is T AndAlso Not handled.Contains(open) AndAlso open.Visible Then
+                                           If handle(CType(open, T)) Then handled.Add(open)
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Try
+            action()
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>Runs action and returns the title, text and error code of each message shown meanwhile, closing each.</summary>
+    Public Function MessagesWhile(action As Action) As List(Of String)
+        Dim shown As New List(Of String)
+        WhileShowing(Of MessageForm)(action, Function(message)
+                                                  shown.Add(message.Text & " | " & message.Controls("lblText").Text & " | " & message.Controls("lblErrorCode").Text)
+                                                  message.Close()
+                                                  Return True
+                                              End Function)
+        Return shown
+    End Function
+
+    ''' <summary>
+    ''' Clicks Finish and lets the progress window run until its list ends with the given line, then
+    ''' closes it; returns the lines the progress window listed.
+    ''' </summary>
+    Public Function FinishAndWait(wizard As MDDeployMain, lastLine As String) As List(Of String)
+        Dim lines As New List(Of String)
+        WhileShowing(Of MDDeployProgress)(Sub() wizard.cmdNext.PerformClick(),
+                                          Function(progress)
+                                              Dim items As ListView.ListViewItemCollection = progress.lvStatus.Items
+                                              If items.Count = 0 OrElse items(items.Count - 1).Text <> lastLine Then Return False
+                                              lines.AddRange(items.Cast(Of ListViewItem).Select(Function(item) item.Text))
+                                              progress.Close()
+                                              Return True
+                                          End Function)
+        Return lines
+    End Function
+End Module
