@@ -390,7 +390,7 @@ Namespace SQL
           ' The header count is converted to Integer. A count above Integer.MaxValue throws
           ' OverflowException.
           DDProgressReport(TableName, currentRecordCount, CType(recordCount, Integer), GetProgressPercent(False, 1))
-          IncrementProgress()
+          Raise_ProgressChanged(GetProgressPercent(False, 1))
         End If
 
       Loop
@@ -543,8 +543,8 @@ Namespace SQL
           bulkInserter.WriteToServer(rowsToInsert.ToArray)
           rowsToInsert.Clear()
 
-          'Increment the Progress Report
-          IncrementProgress()
+          'Report the progress; the pointer already counts each record
+          Raise_ProgressChanged(GetProgressPercent(False, 1))
         End If
 
       Loop
