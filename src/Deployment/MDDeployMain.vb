@@ -480,6 +480,8 @@ Public Class MDDeployMain
         Catch ex As Exception
         End Try
         DialogResult = DialogResult.Cancel
+        ' DialogResult closes only a form shown modally; the wizard runs as the main form.
+        Close()
     End Sub
     Private Sub cmdPackage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPackage.Click
 
