@@ -299,9 +299,9 @@ Namespace SQL
                         EnsureTriggers(db, dbInfo)
                         ProgressReport(DBEObjectType.Trigger, "Ensuring Triggers Complete", "Trigger verification complete.", GetProgressPercent(True, 1))
 
-                        If createdDatabase Then
+                        If createdDatabase AndAlso Not _SkipPreDeploymentScripts Then
                             ' Per-database pre-profile scripts run only for a database created in
-                            ' this pass, after its structure exists.
+                            ' this pass, after its structure exists, unless they are skipped.
                             ExecutePreProfileScripts(dbInfo)
                         End If
                     End If
