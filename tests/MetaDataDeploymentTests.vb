@@ -36,7 +36,8 @@ Public Class MetaDataDeploymentTests
         wizard.Close()
 
         For Each created As String In {"database 'ExampleStore'", "database 'ExampleLog'", "schema 'sales'", "table 'Category'", "table 'Region'", "table 'LogEntry'",
-                                       "index 'PK_Product'", "index 'IX_CustomerOrder_Customer'", "foreignkey 'FK_LogEntry_LogSource'", "trigger 'trProduct_Modified'", "index 'IX_vwProductCodes'"}
+                                       "index 'PK_Product'", "index 'IX_CustomerOrder_Customer'", "foreignkey 'FK_LogEntry_LogSource'", "trigger 'trProduct_Modified'", "index 'IX_vwProductCodes'",
+                                       "storedprocedure 'GetActiveProducts'", "function 'fnLevelName'"}
             Assert.Contains("The " & created & " was created successfully.", lines)
         Next
         For Each script As String In {"Create the reader role", "Record the schema version", "Let everyone read the recent log", "Let readers list active products"}

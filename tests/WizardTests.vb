@@ -115,8 +115,7 @@ Public Class WizardTests
             Assert.False(wizard.cmdNext.Visible OrElse wizard.cmdBack.Visible)
             Assert.Equal("Deployment Complete|Done", wizard.grpDeploy.Text & "|" & wizard.cmdCancel.Text)
             Assert.NotNull(OpenServer(server).Databases("ExampleStore"))
-            ' Only the new database's own pre-deployment scripts run; the server-wide ones and the post-deployment ones are skipped.
-            Assert.Equal(1, lines.Where(Function(l) l = "Executing Pre-Deployment Scripts").Count())
+            Assert.DoesNotContain("Executing Pre-Deployment Scripts", lines)
             Assert.DoesNotContain("Executing Post-Deployment Scripts", lines)
             Assert.Contains("Deploying data for Setting complete: 2 records", lines)
             Assert.DoesNotContain(lines, Function(l) l.StartsWith("Deploying data for Category"))

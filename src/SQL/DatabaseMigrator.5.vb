@@ -735,6 +735,7 @@ Namespace SQL
               .ExecuteNonQuery()
 
               SetPriorityOnObject(dbInfo.db_name, sprocInfo.sp_schema, "PROCEDURE", sprocInfo.sp_name, sprocInfo.sp_priority)
+              CreateSucceeded(DBEObjectType.StoredProcedure, sprocInfo.sp_name, GetProgressPercent(False, 1), False)
 
               Me.IncrementProgress()
 
@@ -782,6 +783,7 @@ Namespace SQL
             .ExecuteNonQuery()
 
             SetPriorityOnObject(dbInfo.db_name, udfInfo.udf_Schema, "FUNCTION", udfInfo.udf_Name, udfInfo.udf_Priority)
+            CreateSucceeded(DBEObjectType.[Function], udfInfo.udf_Name, GetProgressPercent(False, 1), False)
 
             Me.IncrementProgress()
 
