@@ -94,9 +94,9 @@ Partial Public Class MetaDataDeploymentTests
                                                                                       End Sub))
         DeployMetaData(package, server)
         Dim first As List(Of String) = SqlServerStandIn.Log(server).FindAll(Function(l) l.Contains(" PRINT '"))
-        Assert.Equal({"SQL [master] PRINT 'pre-master'", "SQL [ExampleStore] PRINT 'after-tables'", "SQL [ExampleLog] PRINT 'pre-log'", "SQL [ExampleStore] PRINT 'after-tables'",
+        Assert.Equal({"SQL [master] PRINT 'pre-master'", "SQL [ExampleStore] PRINT 'after-tables'", "SQL [ExampleLog] PRINT 'pre-log'",
                       "SQL [ExampleLog] PRINT 'post-2'", "SQL [ExampleStore] PRINT 'post-10'"}, first)
         DeployMetaData(package, server)
-        Assert.Equal({first(0), first(2), first(1), first(3), first(4), first(5)}, SqlServerStandIn.Log(server).FindAll(Function(l) l.Contains(" PRINT '")).Skip(first.Count))
+        Assert.Equal({first(0), first(2), first(1), first(3), first(4)}, SqlServerStandIn.Log(server).FindAll(Function(l) l.Contains(" PRINT '")).Skip(first.Count))
     End Sub
 End Class

@@ -308,7 +308,7 @@ Namespace SQL
 
                     ProgressReport(DBEObjectType.View, "Cleaning Views, Stored Procedures, and UDFs for '" & dbInfo.db_name & "'", "Cleaning Views, Stored Procedures, and UDFs for '" & dbInfo.db_name & "'", GetProgressPercent(False, 1))
                     DropAllDeployedViewsSprocsAndUdfs(dbInfo)
-                    ExecuteAfterTableDeployProfileScripts()
+                    ExecuteAfterTableDeployProfileScripts(dbInfo)
 
                     ' Assemblies are only handled when IsSqlServer2005 returns True.
                     If IsSqlServer2005() Then

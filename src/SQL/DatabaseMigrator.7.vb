@@ -264,13 +264,13 @@ Namespace SQL
       OnPreDeployScriptExecutionCompleted(Me, EventArgs.Empty)
     End Sub
 
-    Private Sub ExecuteAfterTableDeployProfileScripts()
+    Private Sub ExecuteAfterTableDeployProfileScripts(dbInfo As DatabaseInfo)
       Dim ScriptsView As DataView
 
       OnPreAfterTableDeployScriptExecutionStarted(Me, EventArgs.Empty)
 
       ScriptsView = _ProfileScriptsDS.Tables(0).DefaultView
-      ScriptsView.RowFilter = "sc_Type=" & CInt(DBEScriptType.PostTable).ToString
+      ScriptsView.RowFilter = "sc_Type=" & CInt(DBEScriptType.PostTable).ToString & " AND sc_db_ToExecuteOn=" & dbInfo.db_pk.ToString
       ScriptsView.Sort = "sc_Priority"
 
       If ScriptsView.Count > 0 Then
