@@ -154,40 +154,52 @@ Public Class MetaDataDeploymentTests
     <InlineData("No")>
     Public Sub ClosingTheProgressWindowDuringADeploymentAsksFirst(answer As String)
         Dim server As String = NewServer()
-        Dim sync As New GatedSync(2)
-        Dim events As New List(Of String)
-        Dim migrator As New DatabaseMigrator(server, True, sync)
-        Record(migrator, events)
-        Dim window As New MDDeployProgress(migrator, BuildPackage(), "secret", New Integer() {}, Nothing)
-        Dim asked, answered As Boolean, lines As New List(Of String)
+        Dim package As String = BuildPackage()
+        Dim wizard As MDDeployMain = OpenWizard(package)
+        NextToDatabaseNames(wizard, server)
+        wizard.cmdNext.PerformClick()
+        wizard.cmdSelectNone.PerformClick()
+        wizard.cmdNext.PerformClick()
+        Dim migrator As DatabaseMigrator = Nothing, window As MDDeployProgress = Nothing, events As New List(Of String)
+        Dim answered As Boolean, lines As New List(Of String)
         Using Watchdog()
-            WhileShowing(Of Form)(Sub() window.ShowDialog(),
+            WhileShowing(Of Form)(Sub() wizard.cmdNext.PerformClick(),
                                   Function(f)
                                       If f.Text = "Cancel Deployment" AndAlso Not answered Then
                                           f.Controls.OfType(Of Button).First(Function(b) b.Text = answer).PerformClick()
                                           answered = True
-                                          If answer = "No" Then sync.Open()
                                           Return True
-                                      ElseIf f IsNot window Then
+                                      ElseIf TypeOf f IsNot MDDeployProgress Then
                                           Return False
-                                      ElseIf Not asked AndAlso window.lvStatus.Items.Count > 0 Then
-                                          asked = True
-                                          window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
+                                      ElseIf migrator Is Nothing Then
+                                          ' The user closes the window while the deployment waits on the wizard to show a step.
+                                          window = CType(f, MDDeployProgress)
+                                          migrator = CType(GetType(MDDeployMain).GetProperty("_Migrator", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(wizard), DatabaseMigrator)
+                                          Record(migrator, events)
+                                          AddHandler migrator.ProgressUpdate, Sub(e)
+                                                                                  If Not answered Then f.Close()
+                                                                              End Sub
                                       End If
-                                      Return asked AndAlso Finished(window, lines)
+                                      Return answered AndAlso Finished(CType(f, MDDeployProgress), lines)
                                   End Function)
         End Using
-        sync.Open()
         Dim worker As Thread = CType(GetType(DatabaseMigrator).GetField("_MainThread", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(migrator), Thread)
         Dim until As Date = Date.Now.AddMinutes(1)
         While worker.IsAlive AndAlso Date.Now < until
             Application.DoEvents()
             Thread.Sleep(10)
         End While
+        Application.DoEvents()
         Assert.False(worker.IsAlive)
         Assert.True(answered)
+        Assert.True(wizard.Visible)
+        Assert.Equal("Deployment Complete", wizard.grpDeploy.Text)
+        wizard.cmdCancel.PerformClick()
         Assert.Equal(answer = "No", events.Contains("BuildComplete: " & Done))
         Assert.Equal(answer = "No", OpenServer(server).Databases.Contains("ExampleLog"))
+        ' Once closed, the window lists none of what the migrator reports after it.
+        Assert.DoesNotContain("An error occurred while deploying the meta-data to the server.", window.lvStatus.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
+        Assert.Equal(answer = "Yes", File.ReadAllText(Path.Combine(Path.GetDirectoryName(package), "example_results.log")).Contains("Thread was being aborted."))
     End Sub
 
     <Fact>

@@ -276,6 +276,8 @@ Public Class MDDeployProgress
                 e.Cancel = True
             Else
                 _SQLManager.CancelConversionThread()
+                ' Once closed, the window no longer handles the migrator's events.
+                _SQLManager = Nothing
             End If
         Catch ex As Exception
 
