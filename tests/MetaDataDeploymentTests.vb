@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports System.Threading
@@ -139,7 +138,9 @@ Public Class MetaDataDeploymentTests
         store.Create()
         store.ExecuteNonQuery("CREATE VIEW [dbo].[Tag] AS SELECT 1 AS TagId")
         Dim lines As New List(Of String)
-        Dim window As New MDDeployProgress(New DatabaseMigrator(server, True, New GatedSync(Integer.MaxValue)), BuildPackage(), "secret", New Integer() {}, Nothing)
+        ' A form whose handle exists runs the migrator's events on this thread, as a window does.
+        Dim sync As New Form(), handle As IntPtr = sync.Handle
+        Dim window As New MDDeployProgress(New DatabaseMigrator(server, True, sync), BuildPackage(), "secret", New Integer() {}, Nothing)
         Using Watchdog()
             WhileShowing(Of MDDeployProgress)(Sub() window.ShowDialog(), Function(w) Finished(w, lines))
         End Using
@@ -189,7 +190,6 @@ Public Class MetaDataDeploymentTests
             Application.DoEvents()
             Thread.Sleep(10)
         End While
-        Application.DoEvents()
         Assert.False(worker.IsAlive)
         Assert.True(answered)
         Assert.True(wizard.Visible)
@@ -303,42 +303,5 @@ Public Class MetaDataDeploymentTests
             r(CStr(values(i))) = values(i + 1)
         Next
         Return r
-    End Function
-End Class
-
-''' <summary>Passes the first invokes to a form's thread as a window would; later ones wait until Open.</summary>
-Friend Class GatedSync
-    Implements ISynchronizeInvoke
-
-    Private ReadOnly _Form As New Form()
-    Private ReadOnly _Gate As New ManualResetEvent(False)
-    Private _Passes As Integer
-
-    Public Sub New(passes As Integer)
-        _Passes = passes
-        Dim handle As IntPtr = _Form.Handle
-    End Sub
-
-    Public Sub Open()
-        _Gate.Set()
-    End Sub
-
-    Public ReadOnly Property InvokeRequired As Boolean Implements ISynchronizeInvoke.InvokeRequired
-        Get
-            Return _Form.InvokeRequired
-        End Get
-    End Property
-
-    Public Function Invoke(method As [Delegate], args() As Object) As Object Implements ISynchronizeInvoke.Invoke
-        If Interlocked.Decrement(_Passes) < 0 Then _Gate.WaitOne()
-        Return _Form.Invoke(method, args)
-    End Function
-
-    Public Function BeginInvoke(method As [Delegate], args() As Object) As IAsyncResult Implements ISynchronizeInvoke.BeginInvoke
-        Throw New NotSupportedException()
-    End Function
-
-    Public Function EndInvoke(result As IAsyncResult) As Object Implements ISynchronizeInvoke.EndInvoke
-        Throw New NotSupportedException()
     End Function
 End Class
