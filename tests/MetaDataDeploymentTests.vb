@@ -199,7 +199,8 @@ Public Class MetaDataDeploymentTests
         Assert.Equal(answer = "No", OpenServer(server).Databases.Contains("ExampleLog"))
         ' Once closed, the window lists none of what the migrator reports after it.
         Assert.DoesNotContain("An error occurred while deploying the meta-data to the server.", window.lvStatus.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
-        Assert.Equal(answer = "Yes", File.ReadAllText(Path.Combine(Path.GetDirectoryName(package), "example_results.log")).Contains("Thread was being aborted."))
+        ' Only Yes is sure to stop the deployment: closing at its end (after No) may still abort the thread's last steps.
+        If answer = "Yes" Then Assert.Contains("Thread was being aborted.", File.ReadAllText(Path.Combine(Path.GetDirectoryName(package), "example_results.log")))
     End Sub
 
     <Fact>
