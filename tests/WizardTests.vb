@@ -68,6 +68,33 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub AnotherPackageChosenAfterGoingBackBringsItsOwnNamesAndDataSets()
+        Dim names As String() = {"Other" & Guid.NewGuid().ToString("N"), "OtherLog" & Guid.NewGuid().ToString("N")}
+        Dim other As String = BuildPackage(Sub(profile)
+                                               EditRows(profile, "Databases.xml", Sub(t)
+                                                                                      t.Rows(0)("db_name") = names(0)
+                                                                                      t.Rows(1)("db_name") = names(1)
+                                                                                  End Sub)
+                                               EditRows(profile, "DeploymentData.xml", Sub(t) t.Rows(0)("dd_name") = "Other categories")
+                                           End Sub)
+        Dim wizard As MDDeployMain = OpenWizard(BuildPackage())
+        Try
+            NextToDatabaseNames(wizard, NewServer())
+            wizard.cmdBack.PerformClick()
+            wizard.cmdBack.PerformClick()
+            wizard.txtPackage.Text = other
+            NextToDatabaseNames(wizard, NewServer())
+            Assert.Equal(names, wizard.DataGridView1.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value)))
+            wizard.cmdNext.PerformClick()
+            Assert.Equal("Other categories", wizard.lstDeploy.Items(0).Text)
+        Finally
+            wizard.Close()
+            SetSetting("NameOnServer_" & names(0), Nothing)
+            SetSetting("NameOnServer_" & names(1), Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheDataPageChecksEverySetAndShowsTheSelectedDescription()
         Dim wizard As MDDeployMain = OpenWizard(BuildPackage())
         Try

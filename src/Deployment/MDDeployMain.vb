@@ -77,15 +77,15 @@ Public Class MDDeployMain
 
     Private Function GetDeploymentDataInfo() As DeployDataInfo()
 
-        ' This is cached for the life of the form, so a package path or password changed after the
-        ' first call is not read again.
+        ' This is cached for the package path it was read from, so it is read again only when
+        ' another package is chosen.
         Static _DataInfo() As DeployDataInfo
-        Static _DataInfoSet As Boolean = False
+        Static _DataInfoPackage As String = Nothing
 
-        If Not _DataInfoSet Then
+        If _DataInfoPackage <> txtPackage.Text.Trim Then
             _DataInfo = DatabaseMigrator.EnumDeploymentPackages _
                         (txtPackage.Text.Trim, txtPackagePassword.Text.Trim)
-            _DataInfoSet = True
+            _DataInfoPackage = txtPackage.Text.Trim
         End If
 
         Return _DataInfo
@@ -241,11 +241,11 @@ Public Class MDDeployMain
     End Function
     Private Sub SetDatabaseNamesList()
 
-        ' Runs once per form, like the deployment data cache, so later package changes do not
-        ' reload the names or rebind the grid.
-        Static _DbnInitialized As Boolean = False
+        ' Runs once per package, like the deployment data cache, so another package reloads the
+        ' names and rebinds the grid.
+        Static _DbnPackage As String = Nothing
 
-        If Not _DbnInitialized = True Then
+        If _DbnPackage <> txtPackage.Text.Trim Then
             _DatabaseNames = DatabaseMigrator.EnumDatabaseNames(txtPackage.Text.Trim, txtPackagePassword.Text.Trim)
             For Each DBTN In _DatabaseNames
                 ' With no saved name, the server name defaults to the profile name; the key
@@ -256,7 +256,7 @@ Public Class MDDeployMain
             DataGridView1.Columns(0).DataPropertyName = "NameInProfile"
             DataGridView1.Columns(1).DataPropertyName = "NameOnServer"
             DataGridView1.DataSource = _DatabaseNames
-            _DbnInitialized = True
+            _DbnPackage = txtPackage.Text.Trim
         End If
 
     End Sub
