@@ -174,6 +174,30 @@ Public Class DataDeploymentTests
     End Sub
 
     <Fact>
+    Public Sub ASetThatFailsAfterTheKeysWentOffStillTurnsThemBackOn()
+        Dim server As String = ServerWithMetaData()
+        Dim package As String = BuildPackage(Sub(profile) File.Delete(Path.Combine(profile, "DD_2_Setting.bin")))
+        Dim parts As String() = Assert.Single(DeployData(package, server, 2)).Split({" | "}, StringSplitOptions.None)
+        Assert.Equal("Error: Error Deploying Data", parts(0))
+        Assert.True(OpenServer(server).Databases("ExampleStore").Tables("Product").ForeignKeys("FK_Product_Category").IsEnabled)
+    End Sub
+
+    ''' <summary>The generated procedures: a merge whose key is the table's last field, and a decimal parameter.</summary>
+    <Fact>
+    Public Sub TheGeneratedProceduresListEachFieldOnceWithItsScaleAndReturnTheirOwnKey()
+        Dim server As String = ServerWithMetaData()
+        Dim package As String = BuildPackage(Sub(profile)
+                                                 EditRows(profile, "Fields.xml", Sub(t) Row(t, "fld_pk=16")("fld_rank") = 7)
+                                                 EditRows(profile, "DeploymentData.xml", Sub(t) Row(t, "dd_pk=4")("dd_childlevels") = 0)
+                                                 WriteBin(Path.Combine(profile, "DD_4_Customer.bin"), {"Ann", "a@x", New Date(2024, 3, 1), 1D, True, 10})
+                                             End Sub)
+        Dim lines As List(Of String) = DataLines(server, Sub() Assert.Empty(Errors(DeployData(package, server, 4, 5))))
+        Assert.Contains("SQL [ExampleStore]  CREATE PROCEDURE CustomerInsertMerge @Name as NVarChar(100), @Email as VarChar(100), @Since as DateTime, @Balance as Money, @IsVip as Bit AS " &
+                        "BEGIN INSERT INTO Customer (Name, Email, Since, Balance, IsVip) VALUES (@Name, @Email, @Since, @Balance, @IsVip) RETURN (SELECT SCOPE_IDENTITY()) END", lines)
+        Assert.Contains(lines, Function(l) l.StartsWith("SQL [ExampleStore]  CREATE PROCEDURE ProductInsertMerge ") AndAlso l.Contains(" @Price as Decimal(10, 2), "))
+    End Sub
+
+    <Fact>
     Public Sub LibraryCallerDeploysThroughEachOverloadWithItsEvents()
         Dim server As String = NewServer()
         Dim package As String = BuildPackage()

@@ -73,12 +73,25 @@ Partial Public Class MetaDataDeploymentTests
     <InlineData("Relationships.xml", "rl_pk=4", "rl_CascadeDeletes", 1, "foreignkey 'FK_LogEntry_LogSource'", True)>
     <InlineData("DataFiles.xml", "fil_pk=1", "fil_growthamt", 32, "datafile 'ExampleStore_Data'", True)>
     <InlineData("DataFiles.xml", "fil_pk=3", "fil_growthamt", 5, "datafile 'ExampleLog_Data'", False)>
+    <InlineData("DataFiles.xml", "fil_pk=2", "fil_maxfilesize", 1024, "datafile 'ExampleStore_Archive'", True)>
     <InlineData("FileGroups.xml", "fg_pk=2", "fg_readonly", True, "databasebackgroundthread 'ARCHIVE'", True)>
     Public Sub WhatCountsAsChanged(file As String, filter As String, column As String, value As Object, named As String, changed As Boolean)
         Dim server As String = NewServer()
         DeployMetaData(BuildPackage(), server)
         Dim events As List(Of String) = DeployMetaData(BuildPackage(Sub(p) EditRows(p, file, Sub(t) Change(t, filter, column, value))), server)
         Assert.Equal(changed, events.Any(Function(e) e.Contains("The " & named & " was successfully")))
+    End Sub
+
+    ''' <summary>A procedure's or function's script for a server before 2005 takes the older types for MAX wherever they stand, and a function's binding follows its RETURNS clause.</summary>
+    <Fact>
+    Public Sub ObjectScriptsTakeTheOlderTypesForMaxAndBindAfterReturns()
+        Dim procedures As New DataSet(), functions As New DataSet()
+        procedures.ReadXml(Path.Combine(ExampleFolder, "StoredProcedures.xml"))
+        functions.ReadXml(Path.Combine(ExampleFolder, "UserDefinedFunctions.xml"))
+        Dim procedure As DataRow = Change(procedures.Tables(0), "sp_pk=1", "sp_procedure", "@id int," & vbTab & "@note" & vbTab & "nvarchar(max) AS SELECT CONVERT(varchar(max), @note), CAST(@id AS varbinary(max))")
+        Assert.Equal("CREATE PROCEDURE [dbo].[GetProduct] @id int," & vbTab & "@note" & vbTab & "NText AS SELECT CONVERT(Text, @note), CAST(@id AS Image)", New StoredProcedureInfo(procedure).ToCreateString(False))
+        Dim udf As DataRow = Change(functions.Tables(0), "udf_pk=1", "udf_Procedure", "(@x" & vbTab & "varchar(max)) RETURNS nvarchar(max) AS BEGIN RETURN CONVERT(nvarchar(max),@x) END", "udf_BindToSchema", True)
+        Assert.Equal("ALTER FUNCTION [dbo].[fnDouble] (@x" & vbTab & "Text) RETURNS NText WITH SCHEMABINDING AS BEGIN RETURN CONVERT(NText,@x) END", New FunctionInfo(udf).ToAlterString(False))
     End Sub
 
     <Fact>

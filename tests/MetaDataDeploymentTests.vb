@@ -96,9 +96,13 @@ Public Class MetaDataDeploymentTests
         Assert.Equal(8192.0, store.FileGroups("ARCHIVE").Files("ExampleStore_Archive").Growth)
         Assert.Equal("ARCHIVE", store.Tables("Setting", "dbo").FileGroup)
         Assert.True(store.Tables("Setting", "dbo").Indexes.Contains("PK_Setting"))
+        Assert.Equal("ARCHIVE", store.Tables("Region", "sales").FileGroup)
+        Assert.Equal("1", srv.Databases("ExampleLog").Tables("LogSource", "dbo").Columns("Enabled").DefaultConstraint.Text)
         Assert.Equal("Latin1_General_CS_AS", store.Collation)
         Dim log As List(Of String) = SqlServerStandIn.Log(server)
         Assert.InRange(log.IndexOf("SQL [ExampleStore] DROP PROCEDURE [dbo].[GetProduct]"), 0, log.IndexOf("SQL [ExampleStore] CREATE PROCEDURE [dbo].[GetProduct] @id int AS SELECT 1") - 1)
+        Assert.Contains(log, Function(l) l.Contains("EXEC('INSERT INTO sales.Tmp_Region (RegionId, Name, Code) SELECT RegionId, Name, Code FROM sales.Region WITH"))
+        Assert.Contains("SQL [ExampleStore] SELECT COUNT(*) FROM [ExampleStore].[sales].[Tmp_Region]", log)
     End Sub
 
     <Fact>
@@ -114,6 +118,30 @@ Public Class MetaDataDeploymentTests
         Assert.DoesNotContain(log, Function(l) Regex.IsMatch(l, "^SMO (?!Create View)|CREATE TRIGGER|ALTER TABLE|COLLATE|ENABLE_BROKER"))
         Assert.Contains("SQL [ExampleStore] CREATE PROCEDURE [dbo].[GetProduct] @id int AS SELECT 1", log)
         Assert.Contains(log, Function(l) l.StartsWith("SQL [ExampleStore] CREATE UNIQUE CLUSTERED INDEX [IX_vwProductCodes]"))
+    End Sub
+
+    ''' <summary>Pre-create scripts lose only their GO lines; an assembly's post-deployment batches each start with their own statement.</summary>
+    <Fact>
+    Public Sub ObjectScriptsReachTheServerWithTheirOwnTextBatchByBatch()
+        Dim server As String = NewServer()
+        Dim preCreate As Func(Of Integer, String) = Function(n) "UPDATE dbo.Category SET Name = 'GOLD' WHERE 1 = 0" & vbCrLf & "GO" & vbCrLf & "PRINT 'CATEGORY " & n & "'"
+        DeployMetaData(BuildPackage(Sub(p)
+                                        EditRows(p, "triggers.xml", Sub(t) Change(t, "tr_pk=1", "tr_PreCreate", preCreate(1)))
+                                        EditRows(p, "StoredProcedures.xml", Sub(t) Change(t, "sp_pk=1", "sp_precreate", preCreate(2)))
+                                        EditRows(p, "UserDefinedFunctions.xml", Sub(t) Change(t, "udf_pk=1", "udf_PreCreate", preCreate(3)))
+                                        EditRows(p, "Assemblies.xml", Sub(t) t.Rows.Add(1, 1, 1, 1, "C:\clr\ExampleClr.dll", False, 0, New Date(2024, 1, 15),
+                                                                                         "CREATE PROCEDURE dbo.ClrHello AS EXTERNAL NAME ExampleClr.Procs.Hello" & vbCrLf & "GO" & vbCrLf &
+                                                                                         "CREATE FUNCTION dbo.ClrTwice(@x int) RETURNS int AS EXTERNAL NAME ExampleClr.Funcs.Twice"))
+                                        File.WriteAllBytes(Path.Combine(p, "ExampleClr.dll"), {77, 90})
+                                    End Sub), server)
+        Dim log As List(Of String) = SqlServerStandIn.Log(server)
+        For n As Integer = 1 To 3
+            Assert.Contains("SQL [ExampleStore] " & preCreate(n).Replace(vbCrLf & "GO", ""), log)
+        Next
+        ' Each batch is logged with the assembly's bytes, which its command still carries.
+        Dim clr As Integer = log.FindIndex(Function(l) l.Contains("CREATE ASSEMBLY [ExampleClr]"))
+        Assert.Equal({"USE [ExampleStore];", "CREATE PROCEDURE dbo.ClrHello AS EXTERNAL NAME ExampleClr.Procs.Hello", "USE [ExampleStore];", "CREATE FUNCTION dbo.ClrTwice(@x int) RETURNS int AS EXTERNAL NAME ExampleClr.Funcs.Twice"},
+                     log.Skip(clr + 1).Take(4).Select(Function(l) l.Substring(19, l.IndexOf(" -- @FileBytes") - 19)))
     End Sub
 
     <Theory>
@@ -263,6 +291,7 @@ Public Class MetaDataDeploymentTests
                                                  Change(t, "fld_pk=2", "fld_allownull", True)
                                                  Change(t, "fld_pk=3", "fld_defaultvalue", "0")
                                                  Change(t, "fld_pk=7", "fld_desc", "Product code.")
+                                                 Change(t, "fld_pk=40", "fld_allownull", True)
                                              Else
                                                  Change(t, "fld_pk=18", "fld_name", "EmailAddress")
                                                  Add(t, "fld_pk=2", "fld_pk", 92, "fld_tbl_pk", 3, "fld_name", "Fax", "fld_rank", 7)
@@ -275,7 +304,7 @@ Public Class MetaDataDeploymentTests
             EditRows(profile, "triggers.xml", Sub(t) Change(t, "tr_pk=1", "tr_ProcedureCode", "AFTER INSERT, UPDATE AS SET NOCOUNT ON"))
             EditRows(profile, "FileGroups.xml", Sub(t) Change(Change(t, "fg_pk=1", "fg_default", False).Table, "fg_pk=2", "fg_default", True))
             EditRows(profile, "DataFiles.xml", Sub(t) Change(t, "fil_pk=2", "fil_growthtype", 2, "fil_growthamt", 8))
-            EditRows(profile, "Tables.xml", Sub(t) Change(t, "tbl_pk=6", "tbl_filegroup", 2))
+            EditRows(profile, "Tables.xml", Sub(t) Change(Change(t, "tbl_pk=6", "tbl_filegroup", 2).Table, "tbl_pk=5", "tbl_filegroup", 2))
             EditRows(profile, "Databases.xml", Sub(t) Change(t, "db_pk=1", "db_collation", "Latin1_General_CS_AS"))
             EditRows(profile, "StoredProcedures.xml", Sub(t) Change(t, "sp_pk=1", "sp_procedure", "@id int AS SELECT 1"))
         Else

@@ -81,30 +81,32 @@ Namespace SQL
         MetaDataPkg.FileOpenAccess = System.IO.FileAccess.Read
         ' Read access only, so the package file is opened without write access.
         MetaDataPkg.Open(MetaDataPkgPathAndFileName, True, False, PkgPassword, CompressionType.RC2_Compression)
-        ' Overwrites existing files, so XML left in the same folder by an earlier run is replaced
-        ' rather than reused.
-        MetaDataPkg.ExtractAllFiles(PackageExtractionType.OverwriteExistingFiles, extractionPath, True)
+        Try
+          ' Overwrites existing files, so XML left in the same folder by an earlier run is replaced
+          ' rather than reused.
+          MetaDataPkg.ExtractAllFiles(PackageExtractionType.OverwriteExistingFiles, extractionPath, True)
 
-        CreateDataSetFromXML(_DatabasesDS, extractionPath + "Databases.xml")
-        CreateDataSetFromXML(_TablesDS, extractionPath + "Tables.xml")
-        CreateDataSetFromXML(_FieldsDS, extractionPath + "Fields.xml")
-        CreateDataSetFromXML(_IndexesDS, extractionPath + "Indexes.xml")
-        CreateDataSetFromXML(_IndexFieldsDS, extractionPath + "IndexFields.xml")
-        CreateDataSetFromXML(_RelationshipsDS, extractionPath + "Relationships.xml")
-        CreateDataSetFromXML(_HistoryDS, extractionPath + "History.xml")
-        CreateDataSetFromXML(_FileGroupsDS, extractionPath + "FileGroups.xml")
-        CreateDataSetFromXML(_DataFilesDS, extractionPath + "DataFiles.xml")
+          CreateDataSetFromXML(_DatabasesDS, extractionPath + "Databases.xml")
+          CreateDataSetFromXML(_TablesDS, extractionPath + "Tables.xml")
+          CreateDataSetFromXML(_FieldsDS, extractionPath + "Fields.xml")
+          CreateDataSetFromXML(_IndexesDS, extractionPath + "Indexes.xml")
+          CreateDataSetFromXML(_IndexFieldsDS, extractionPath + "IndexFields.xml")
+          CreateDataSetFromXML(_RelationshipsDS, extractionPath + "Relationships.xml")
+          CreateDataSetFromXML(_HistoryDS, extractionPath + "History.xml")
+          CreateDataSetFromXML(_FileGroupsDS, extractionPath + "FileGroups.xml")
+          CreateDataSetFromXML(_DataFilesDS, extractionPath + "DataFiles.xml")
 
-        CreateDataSetFromXML(_StoredProceduresDS, extractionPath + "StoredProcedures.xml")
-        CreateDataSetFromXML(_ViewsDS, extractionPath + "Views.xml")
-        CreateDataSetFromXML(_ViewIndexesDS, extractionPath + "ViewIndexes.xml")
-        CreateDataSetFromXML(_ViewIndexFieldsDS, extractionPath + "ViewIndexFields.xml")
-        CreateDataSetFromXML(_AssembliesDS, extractionPath + "Assemblies.xml")
-        CreateDataSetFromXML(_UserDefinedFunctionsDS, extractionPath + "UserDefinedFunctions.xml")
-        CreateDataSetFromXML(_ProfileScriptsDS, extractionPath + "ProfileScripts.xml")
-        CreateDataSetFromXML(_TriggersDS, extractionPath + "triggers.xml")
-
-        MetaDataPkg.Close()
+          CreateDataSetFromXML(_StoredProceduresDS, extractionPath + "StoredProcedures.xml")
+          CreateDataSetFromXML(_ViewsDS, extractionPath + "Views.xml")
+          CreateDataSetFromXML(_ViewIndexesDS, extractionPath + "ViewIndexes.xml")
+          CreateDataSetFromXML(_ViewIndexFieldsDS, extractionPath + "ViewIndexFields.xml")
+          CreateDataSetFromXML(_AssembliesDS, extractionPath + "Assemblies.xml")
+          CreateDataSetFromXML(_UserDefinedFunctionsDS, extractionPath + "UserDefinedFunctions.xml")
+          CreateDataSetFromXML(_ProfileScriptsDS, extractionPath + "ProfileScripts.xml")
+          CreateDataSetFromXML(_TriggersDS, extractionPath + "triggers.xml")
+        Finally
+          MetaDataPkg.Close()
+        End Try
         ' Create the Field Properties DataTable from the Database properties
         _FieldPropertiesDT = New DataTable
 
@@ -155,22 +157,24 @@ Namespace SQL
       ' Open MetaData package and load the meta data DataSets.
       MetaDataPkg.FileOpenAccess = System.IO.FileAccess.Read
       MetaDataPkg.Open(MetaDataPkgPathAndFileName, True, False, PkgPassword, CompressionType.RC2_Compression)
-      MetaDataPkg.ExtractAllFiles(PackageExtractionType.OverwriteExistingFiles, extractionPath, True)
+      Try
+        MetaDataPkg.ExtractAllFiles(PackageExtractionType.OverwriteExistingFiles, extractionPath, True)
 
-      CreateDataSetFromXML(_DatabasesDS, extractionPath + "Databases.xml")
-      CreateDataSetFromXML(_TablesDS, extractionPath + "Tables.xml")
-      CreateDataSetFromXML(_FieldsDS, extractionPath + "Fields.xml")
-      CreateDataSetFromXML(_IndexesDS, extractionPath + "Indexes.xml")
-      CreateDataSetFromXML(_IndexFieldsDS, extractionPath + "IndexFields.xml")
-      CreateDataSetFromXML(_RelationshipsDS, extractionPath + "Relationships.xml")
-      CreateDataSetFromXML(_HistoryDS, extractionPath + "History.xml")
-      CreateDataSetFromXML(_FileGroupsDS, extractionPath + "FileGroups.xml")
-      CreateDataSetFromXML(_DataFilesDS, extractionPath + "DataFiles.xml")
+        CreateDataSetFromXML(_DatabasesDS, extractionPath + "Databases.xml")
+        CreateDataSetFromXML(_TablesDS, extractionPath + "Tables.xml")
+        CreateDataSetFromXML(_FieldsDS, extractionPath + "Fields.xml")
+        CreateDataSetFromXML(_IndexesDS, extractionPath + "Indexes.xml")
+        CreateDataSetFromXML(_IndexFieldsDS, extractionPath + "IndexFields.xml")
+        CreateDataSetFromXML(_RelationshipsDS, extractionPath + "Relationships.xml")
+        CreateDataSetFromXML(_HistoryDS, extractionPath + "History.xml")
+        CreateDataSetFromXML(_FileGroupsDS, extractionPath + "FileGroups.xml")
+        CreateDataSetFromXML(_DataFilesDS, extractionPath + "DataFiles.xml")
 
-      ' This being called from the DeployData() means that the user has selected to deploy only the deployment data records in the package.
-      CreateDataSetFromXML(_DeployDataDS, extractionPath + "DeploymentData.xml")
-
-      MetaDataPkg.Close()
+        ' This being called from the DeployData() means that the user has selected to deploy only the deployment data records in the package.
+        CreateDataSetFromXML(_DeployDataDS, extractionPath + "DeploymentData.xml")
+      Finally
+        MetaDataPkg.Close()
+      End Try
 
       ' Create the Field Properties DataTable from the Database properties
       _FieldPropertiesDT = New DataTable

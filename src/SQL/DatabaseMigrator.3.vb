@@ -365,14 +365,16 @@ Namespace SQL
             For i = 0 To Fields.Length - 1
                 'Make sure that we don't attempt to set the identity (PK of row)
                 If Not Fields(i).IsPrimaryKey Then
-                    fieldNames.Append(Fields(i).Name)
-                    fieldValues.Append("@" & Fields(i).Name)
-                    declarationNames.Append(BuildParameterDeclarationString(Fields(i)))
-                    If i < Fields.Length - 1 Then
+                    ' The separator goes before every field but the first one listed, so a key
+                    ' field at either end leaves no stray comma.
+                    If fieldNames.Length > 0 Then
                         fieldNames.Append(", ")
                         fieldValues.Append(", ")
                         declarationNames.Append(", ")
                     End If
+                    fieldNames.Append(Fields(i).Name)
+                    fieldValues.Append("@" & Fields(i).Name)
+                    declarationNames.Append(BuildParameterDeclarationString(Fields(i)))
                 End If
             Next i
 
@@ -386,7 +388,7 @@ Namespace SQL
             'insert the row
             sb.Append("INSERT INTO " & TableName & " (" & fieldNames.ToString & ") VALUES (" & fieldValues.ToString & ") ")
             'return the newly inserted pk
-            sb.Append("RETURN (SELECT @@IDENTITY) END GO")
+            sb.Append("RETURN (SELECT SCOPE_IDENTITY()) END GO")
 
             Return sb.ToString
 
@@ -521,6 +523,10 @@ Namespace SQL
                         sb.Append(FieldInfo.Size.ToString)
                         sb.Append(")")
                     End If
+                Case SqlDbType.Decimal
+                    ' Declared bare, a decimal parameter is decimal(18, 0) and loses its fraction.
+                    sb.Append(FieldInfo.DataType.ToString)
+                    sb.Append("(" & FieldInfo.Precision.ToString & ", " & FieldInfo.Scale.ToString & ")")
                 ' Types outside these cases are declared with no length, precision or scale.
                 Case Else
                     sb.Append(FieldInfo.DataType.ToString)
@@ -569,13 +575,13 @@ Namespace SQL
             ' A single identity column is enough to need IDENTITY_INSERT for the whole copy, so
             ' the scan above stops at the first one.
             If foundIdentityCol Then
-                sbCopySql.Append("SET IDENTITY_INSERT Tmp_" & TblInfo.tbl_name & " ON ")
+                sbCopySql.Append("SET IDENTITY_INSERT " & TblInfo.tbl_schema & ".Tmp_" & TblInfo.tbl_name & " ON ")
             End If
 
             ' An empty source table is skipped. EXEC defers compiling the INSERT until this branch
             ' actually runs.
-            sbCopySql.Append("IF EXISTS(SELECT * FROM " & TblInfo.tbl_name & ") ")
-            sbCopySql.Append("EXEC('INSERT INTO Tmp_" & TblInfo.tbl_name & " (")
+            sbCopySql.Append("IF EXISTS(SELECT * FROM " & TblInfo.tbl_schema & "." & TblInfo.tbl_name & ") ")
+            sbCopySql.Append("EXEC('INSERT INTO " & TblInfo.tbl_schema & ".Tmp_" & TblInfo.tbl_name & " (")
             ' The INSERT list and the SELECT list come from the same view in the same order, so
             ' columns pair up by position.
             For i = 0 To _FieldsView.Count - 1
@@ -593,9 +599,9 @@ Namespace SQL
             Next
             ' HOLDLOCK TABLOCKX takes an exclusive table lock and holds it to the end of the
             ' transaction, so no rows change while they are copied.
-            sbCopySql.Append(" FROM " & TblInfo.tbl_name & " WITH (HOLDLOCK TABLOCKX)') ")
+            sbCopySql.Append(" FROM " & TblInfo.tbl_schema & "." & TblInfo.tbl_name & " WITH (HOLDLOCK TABLOCKX)') ")
             If foundIdentityCol Then
-                sbCopySql.Append("SET IDENTITY_INSERT Tmp_" & TblInfo.tbl_name.ToString & " OFF")
+                sbCopySql.Append("SET IDENTITY_INSERT " & TblInfo.tbl_schema & ".Tmp_" & TblInfo.tbl_name.ToString & " OFF")
             End If
 
             Return sbCopySql.ToString

@@ -274,9 +274,9 @@ Partial Public Class DatabaseMigrator
             ' Run the Trigger Pre-Create Script if needed.
             _Connection.ChangeDatabase(triggerParent.Parent.Name)
             If Not String.IsNullOrEmpty(info.tr_PreCreate) Then
-                ' GO is a client batch separator that SqlCommand cannot run, so it is removed and
-                ' the whole pre-create script runs as one batch.
-                Dim pcCmd As New SqlCommand(info.tr_PreCreate.Replace("GO", String.Empty), _Connection)
+                ' GO is a client batch separator that SqlCommand cannot run, so its lines are
+                ' removed and the whole pre-create script runs as one batch.
+                Dim pcCmd As New SqlCommand(String.Join(vbCrLf, SplitBatchOnGo(info.tr_PreCreate)), _Connection)
                 pcCmd.ExecuteNonQuery()
             End If
 

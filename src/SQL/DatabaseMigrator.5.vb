@@ -126,6 +126,8 @@ Namespace SQL
           .Name = CType(dr("fld_name"), String)
           .DataType = CType(dr("fld_type"), SqlDbType)
           .Size = CType(dr("fld_size"), Integer)
+          .Precision = CType(dr("fld_precision"), Integer)
+          .Scale = CType(dr("fld_scale"), Integer)
           .IsPrimaryKey = CType(dr("fld_primarykey"), Boolean)
         End With
 
@@ -241,162 +243,164 @@ Namespace SQL
       ' wrong offset.
       br = New System.IO.BinaryReader(fs, System.Text.Encoding.UTF32)
 
-      'skip past first long for record count
-      recordCount = br.ReadInt64
+      Try
+        'skip past first long for record count
+        recordCount = br.ReadInt64
 
-      DDInitialProgressReport(TableName, GetProgressPercent(False, 1))
+        DDInitialProgressReport(TableName, GetProgressPercent(False, 1))
 
-      'read in the data and add it, reading ended at the record count because
-      'that is used to determine when we are done
-      Do Until br.BaseStream.Position >= br.BaseStream.Length
+        'read in the data and add it, reading ended at the record count because
+        'that is used to determine when we are done
+        Do Until br.BaseStream.Position >= br.BaseStream.Length
 
-        ' Each Case reads the exact number of bytes that type was written with. Strings and byte
-        ' arrays carry their own length.
-        For x = 0 To fields.Count - 1
+          ' Each Case reads the exact number of bytes that type was written with. Strings and byte
+          ' arrays carry their own length.
+          For x = 0 To fields.Count - 1
 
-          'retrieve the parameter for efficiency sake
-          With cmd.Parameters(x)
+            'retrieve the parameter for efficiency sake
+            With cmd.Parameters(x)
 
-            'based on the type read in the correlating information type
-            Select Case fields(x).DataType
+              'based on the type read in the correlating information type
+              Select Case fields(x).DataType
 
-              Case SqlDbType.BigInt
-                .Value = br.ReadInt64
+                Case SqlDbType.BigInt
+                  .Value = br.ReadInt64
 
-              Case SqlDbType.Image, SqlDbType.Binary, SqlDbType.VarBinary, SqlDbType.Timestamp
-                'read in the length so we'll know how many bytes to grab
-                length = br.ReadInt32
+                Case SqlDbType.Image, SqlDbType.Binary, SqlDbType.VarBinary, SqlDbType.Timestamp
+                  'read in the length so we'll know how many bytes to grab
+                  length = br.ReadInt32
 
-                'read in the byte array
-                .Value = br.ReadBytes(length)
+                  'read in the byte array
+                  .Value = br.ReadBytes(length)
 
-              Case SqlDbType.Bit
-                .Value = br.ReadBoolean
+                Case SqlDbType.Bit
+                  .Value = br.ReadBoolean
 
-              Case SqlDbType.Text, SqlDbType.VarChar, SqlDbType.Char
-                .Value = br.ReadString
+                Case SqlDbType.Text, SqlDbType.VarChar, SqlDbType.Char
+                  .Value = br.ReadString
 
-              Case SqlDbType.NText, SqlDbType.NVarChar, SqlDbType.NChar
-                .Value = br.ReadString
+                Case SqlDbType.NText, SqlDbType.NVarChar, SqlDbType.NChar
+                  .Value = br.ReadString
 
-              Case SqlDbType.DateTime, SqlDbType.SmallDateTime
-                'read in the ticks
-                Try
-                  ticks = br.ReadInt64
+                Case SqlDbType.DateTime, SqlDbType.SmallDateTime
+                  'read in the ticks
+                  Try
+                    ticks = br.ReadInt64
 
-                  ' Dates are stored as .NET ticks. An out-of-range value is rethrown with the
-                  ' tick count so the bad record can be found.
-                  .Value = New Date(ticks)
-                Catch ex As Exception
-                  Throw New Exception("DateTime parsing error.  Ticks: " & ticks.ToString, ex)
-                End Try
+                    ' Dates are stored as .NET ticks. An out-of-range value is rethrown with the
+                    ' tick count so the bad record can be found.
+                    .Value = New Date(ticks)
+                  Catch ex As Exception
+                    Throw New Exception("DateTime parsing error.  Ticks: " & ticks.ToString, ex)
+                  End Try
 
-              Case SqlDbType.Decimal, SqlDbType.Money, SqlDbType.SmallMoney
-                .Value = br.ReadDecimal
+                Case SqlDbType.Decimal, SqlDbType.Money, SqlDbType.SmallMoney
+                  .Value = br.ReadDecimal
 
-              Case SqlDbType.Int
-                .Value = br.ReadInt32
+                Case SqlDbType.Int
+                  .Value = br.ReadInt32
 
-              Case SqlDbType.Float
-                .Value = br.ReadDouble
+                Case SqlDbType.Float
+                  .Value = br.ReadDouble
 
-              Case SqlDbType.SmallInt
-                .Value = br.ReadInt16
+                Case SqlDbType.SmallInt
+                  .Value = br.ReadInt16
 
-              Case SqlDbType.TinyInt
-                .Value = br.ReadByte
+                Case SqlDbType.TinyInt
+                  .Value = br.ReadByte
 
-              Case SqlDbType.Real
-                .Value = br.ReadSingle
+                Case SqlDbType.Real
+                  .Value = br.ReadSingle
 
-              Case SqlDbType.UniqueIdentifier
-                'The long term solution here will be to put the guid directly on the disk
-                'but for how this is simply reading/writing out to a string.
-                .Value = New Guid(br.ReadString)
+                Case SqlDbType.UniqueIdentifier
+                  'The long term solution here will be to put the guid directly on the disk
+                  'but for how this is simply reading/writing out to a string.
+                  .Value = New Guid(br.ReadString)
 
-              ' Nothing is read from the stream for Variant fields, so the file can hold no bytes
-              ' for them.
-              Case SqlDbType.Variant
-                'NO COMPLEX DATA TYPES ARE CURRENTLY READ
+                ' Nothing is read from the stream for Variant fields, so the file can hold no bytes
+                ' for them.
+                Case SqlDbType.Variant
+                  'NO COMPLEX DATA TYPES ARE CURRENTLY READ
 
-            End Select
+              End Select
 
-            ' Copies the value before a foreign key is remapped or the pk is set to Nothing, so
-            ' the exists check uses the value exactly as it was read from the file.
-            If MergeType = DBEDeploymentMergeType.InsertNotExists AndAlso Not ifExistsCommand Is Nothing AndAlso fields(x).Name.Equals(ifExistsField.Name) Then
-              ifExistsCommand.Parameters(0).Value = .Value
+              ' Copies the value before a foreign key is remapped or the pk is set to Nothing, so
+              ' the exists check uses the value exactly as it was read from the file.
+              If MergeType = DBEDeploymentMergeType.InsertNotExists AndAlso Not ifExistsCommand Is Nothing AndAlso fields(x).Name.Equals(ifExistsField.Name) Then
+                ifExistsCommand.Parameters(0).Value = .Value
+              End If
+
+              'if we are doing an import merge with stored off pks and this is not the first set of iterations then modify the pk and foreign keys stored off
+              ' with the newly created keys
+              If MergeType = DBEDeploymentMergeType.InsertMergeWithStoredPrimaryKeys AndAlso _
+                 CurrentLevel > 0 AndAlso setPKsForFields.ContainsKey(fields(x).Name) Then
+
+                'if we're changing the foreign key, change the associated value
+                .Value = _StoredOffPKs(setPKsForFields(fields(x).Name)).Item(.Value)
+              End If
+
+              'if this field is a primary key and we're doing and insert merge with stores off pk's 
+              ' set the value to null so the sproc will return newly created value
+              If fields(x).IsPrimaryKey AndAlso MergeType = DBEDeploymentMergeType.InsertMergeWithStoredPrimaryKeys Then
+
+                'store off the pk value so we know what it once was
+                currentPrimaryKey = .Value
+
+                'set the pk value to null so the sproc will return the newly created pk value
+                .Value = Nothing
+              End If
+
+            End With
+
+          Next
+
+          'check to see if we are deploying or not on an insert_not_exists
+          If MergeType = DBEDeploymentMergeType.InsertNotExists AndAlso Not ifExistsCommand Is Nothing Then
+
+            'make sure the sql's are matched up
+            ifExistsCommand.Connection = _Connection
+            'check to see if we do in fact need to insert
+            If CType(ifExistsCommand.ExecuteScalar, Integer) > 0 Then
+              ' An existing match skips the insert, but the record is still counted for progress.
+              doInsert = False
+            Else
+              doInsert = True
             End If
 
-            'if we are doing an import merge with stored off pks and this is not the first set of iterations then modify the pk and foreign keys stored off
-            ' with the newly created keys
-            If MergeType = DBEDeploymentMergeType.InsertMergeWithStoredPrimaryKeys AndAlso _
-               CurrentLevel > 0 AndAlso setPKsForFields.ContainsKey(fields(x).Name) Then
-
-              'if we're changing the foreign key, change the associated value
-              .Value = _StoredOffPKs(setPKsForFields(fields(x).Name)).Item(.Value)
-            End If
-
-            'if this field is a primary key and we're doing and insert merge with stores off pk's 
-            ' set the value to null so the sproc will return newly created value
-            If fields(x).IsPrimaryKey AndAlso MergeType = DBEDeploymentMergeType.InsertMergeWithStoredPrimaryKeys Then
-
-              'store off the pk value so we know what it once was
-              currentPrimaryKey = .Value
-
-              'set the pk value to null so the sproc will return the newly created pk value
-              .Value = Nothing
-            End If
-
-          End With
-
-        Next
-
-        'check to see if we are deploying or not on an insert_not_exists
-        If MergeType = DBEDeploymentMergeType.InsertNotExists AndAlso Not ifExistsCommand Is Nothing Then
-
-          'make sure the sql's are matched up
-          ifExistsCommand.Connection = _Connection
-          'check to see if we do in fact need to insert
-          If CType(ifExistsCommand.ExecuteScalar, Integer) > 0 Then
-            ' An existing match skips the insert, but the record is still counted for progress.
-            doInsert = False
           Else
+            'we always deploy if not doing inserts not exists
             doInsert = True
           End If
 
-        Else
-          'we always deploy if not doing inserts not exists
-          doInsert = True
-        End If
+          If doInsert Then
+            cmd.ExecuteNonQuery()
+          End If
 
-        If doInsert Then
-          cmd.ExecuteNonQuery()
-        End If
+          'if we are saving off the primary key do that now
+          If MergeType = DBEDeploymentMergeType.InsertMergeWithStoredPrimaryKeys Then
+            ' Maps the row's old key to the new key the procedure returned through the ReturnValue
+            ' parameter. Child tables read this map later to remap their foreign keys. A repeated
+            ' old key makes Dictionary.Add throw.
+            _StoredOffPKs.Item(TablePK).Add(currentPrimaryKey, cmd.Parameters("@" & primaryKeyFieldname).Value)
+          End If
 
-        'if we are saving off the primary key do that now
-        If MergeType = DBEDeploymentMergeType.InsertMergeWithStoredPrimaryKeys Then
-          ' Maps the row's old key to the new key the procedure returned through the ReturnValue
-          ' parameter. Child tables read this map later to remap their foreign keys. A repeated
-          ' old key makes Dictionary.Add throw.
-          _StoredOffPKs.Item(TablePK).Add(currentPrimaryKey, cmd.Parameters("@" & primaryKeyFieldname).Value)
-        End If
+          currentRecordCount += 1
+          _ProgressPointer += 1
 
-        currentRecordCount += 1
-        _ProgressPointer += 1
+          ' _ProgressPointer is counted across all tables, not per table. If it is at 250 when a
+          ' table starts, the first report comes after 50 rows.
+          If Me._ProgressPointer Mod 100 = 0 Then
+            ' The header count is converted to Integer. A count above Integer.MaxValue throws
+            ' OverflowException.
+            DDProgressReport(TableName, currentRecordCount, CType(recordCount, Integer), GetProgressPercent(False, 1))
+            Raise_ProgressChanged(GetProgressPercent(False, 1))
+          End If
 
-        ' _ProgressPointer is counted across all tables, not per table. If it is at 250 when a
-        ' table starts, the first report comes after 50 rows.
-        If Me._ProgressPointer Mod 100 = 0 Then
-          ' The header count is converted to Integer. A count above Integer.MaxValue throws
-          ' OverflowException.
-          DDProgressReport(TableName, currentRecordCount, CType(recordCount, Integer), GetProgressPercent(False, 1))
-          Raise_ProgressChanged(GetProgressPercent(False, 1))
-        End If
-
-      Loop
-
-      'close the file handle
-      br.Close()
+        Loop
+      Finally
+        'close the file handle
+        br.Close()
+      End Try
 
       ' Returns the count from the file header, not the number of rows actually inserted. Rows
       ' skipped by InsertNotExists are still counted.
@@ -431,133 +435,136 @@ Namespace SQL
       fileStream = New System.IO.FileStream(fileName, System.IO.FileMode.Open)
       Data = New System.IO.BinaryReader(fileStream, System.Text.Encoding.UTF32)
 
-      recordCount = Data.ReadInt64
+      Try
+        recordCount = Data.ReadInt64
 
-      DDInitialProgressReport(tableName, GetProgressPercent(False, 1))
+        DDInitialProgressReport(tableName, GetProgressPercent(False, 1))
 
-      For Each field As DBEFieldInfo In fields
-        ' Columns follow field order, with CLR types converted from the SqlDbType. Each column
-        ' maps by the same name to the destination table.
-        dataTable.Columns.Add(New DataColumn(field.Name, DataBasics.ConvertSqlDbTypeToSystemType(field.DataType)))
-      Next
-
-      'delete the data that is currently there
-      With New SqlCommand("DELETE FROM " & tableNameAndSchemaName)
-        .Connection = _Connection
-        .CommandTimeout = 0
-        .ExecuteNonQuery()
-      End With
-
-      'setup the bulk inserter
-      bulkInserter.BatchSize = 100
-      bulkInserter.DestinationTableName = tableNameAndSchemaName
-      bulkInserter.NotifyAfter = 100
-
-      'setup the column mappings
-      For Each dcColumn As DataColumn In dataTable.Columns
-        bulkInserter.ColumnMappings.Add(dcColumn.ColumnName, dcColumn.ColumnName)
-      Next
-
-      'read in the data and add it, reading ended at the record count because
-      'that is used to determine when we are done
-      Do Until Data.BaseStream.Position >= Data.BaseStream.Length
-
-        ' NewRow only creates the row. Rows are never added to dataTable; they are sent as an
-        ' array instead.
-        dr = dataTable.NewRow
-
-        For index As Integer = 0 To fields.Count - 1
-
-          Select Case fields(index).DataType
-
-            Case SqlDbType.BigInt
-              dr(fields(index).Name) = Data.ReadInt64
-
-            Case SqlDbType.Image, SqlDbType.Binary, SqlDbType.VarBinary, SqlDbType.Timestamp
-              'read in the length so we'll know how many bytes to grab
-              length = Data.ReadInt32
-
-              'read in the byte array
-              dr(fields(index).Name) = Data.ReadBytes(length)
-
-            Case SqlDbType.Bit
-              dr(fields(index).Name) = Data.ReadBoolean
-
-            Case SqlDbType.Text, SqlDbType.VarChar, SqlDbType.Char
-              dr(fields(index).Name) = Data.ReadString
-
-            Case SqlDbType.NText, SqlDbType.NVarChar, SqlDbType.NChar
-              dr(fields(index).Name) = Data.ReadString
-
-            Case SqlDbType.DateTime, SqlDbType.SmallDateTime
-              'read in the ticks
-              Try
-                ticks = Data.ReadInt64
-
-                dr(fields(index).Name) = New Date(ticks)
-              Catch ex As Exception
-                Throw New Exception("DateTime parsing error.  Ticks: " & ticks.ToString, ex)
-              End Try
-
-            Case SqlDbType.Decimal, SqlDbType.Money, SqlDbType.SmallMoney
-              dr(fields(index).Name) = Data.ReadDecimal
-
-            Case SqlDbType.Int
-              dr(fields(index).Name) = Data.ReadInt32
-
-            Case SqlDbType.Float
-              dr(fields(index).Name) = Data.ReadDouble
-
-            Case SqlDbType.SmallInt
-              dr(fields(index).Name) = Data.ReadInt16
-
-            Case SqlDbType.TinyInt
-              dr(fields(index).Name) = Data.ReadByte
-
-            Case SqlDbType.Real
-              dr(fields(index).Name) = Data.ReadSingle
-
-            Case SqlDbType.UniqueIdentifier
-              'The long term solution here will be to put the guid directly on the disk
-              'but for how this is simply reading/writing out to a string.
-              dr(fields(index).Name) = New Guid(Data.ReadString)
-
-          End Select
-
+        For Each field As DBEFieldInfo In fields
+          ' Columns follow field order, with CLR types converted from the SqlDbType. Each column
+          ' maps by the same name to the destination table.
+          dataTable.Columns.Add(New DataColumn(field.Name, DataBasics.ConvertSqlDbTypeToSystemType(field.DataType)))
         Next
 
-        'increment the record count
-        currentRecordCount += 1
+        'delete the data that is currently there
+        With New SqlCommand("DELETE FROM " & tableNameAndSchemaName)
+          .Connection = _Connection
+          .CommandTimeout = 0
+          .ExecuteNonQuery()
+        End With
 
-        'increment the progress pointer
-        _ProgressPointer += 1
+        'setup the bulk inserter
+        bulkInserter.BatchSize = 100
+        bulkInserter.DestinationTableName = tableNameAndSchemaName
+        bulkInserter.NotifyAfter = 100
 
-        'only add a row when we are ready to write data
-        rowsToInsert.Add(dr)
+        'setup the column mappings
+        For Each dcColumn As DataColumn In dataTable.Columns
+          bulkInserter.ColumnMappings.Add(dcColumn.ColumnName, dcColumn.ColumnName)
+        Next
 
-        'write the data and report progress every 100 times
-        If Me._ProgressPointer Mod 100 = 0 Then
+        'read in the data and add it, reading ended at the record count because
+        'that is used to determine when we are done
+        Do Until Data.BaseStream.Position >= Data.BaseStream.Length
 
-          DDProgressReport(tableName, currentRecordCount, CType(recordCount, Integer), GetProgressPercent(False, 1))
+          ' NewRow only creates the row. Rows are never added to dataTable; they are sent as an
+          ' array instead.
+          dr = dataTable.NewRow
 
+          For index As Integer = 0 To fields.Count - 1
+
+            Select Case fields(index).DataType
+
+              Case SqlDbType.BigInt
+                dr(fields(index).Name) = Data.ReadInt64
+
+              Case SqlDbType.Image, SqlDbType.Binary, SqlDbType.VarBinary, SqlDbType.Timestamp
+                'read in the length so we'll know how many bytes to grab
+                length = Data.ReadInt32
+
+                'read in the byte array
+                dr(fields(index).Name) = Data.ReadBytes(length)
+
+              Case SqlDbType.Bit
+                dr(fields(index).Name) = Data.ReadBoolean
+
+              Case SqlDbType.Text, SqlDbType.VarChar, SqlDbType.Char
+                dr(fields(index).Name) = Data.ReadString
+
+              Case SqlDbType.NText, SqlDbType.NVarChar, SqlDbType.NChar
+                dr(fields(index).Name) = Data.ReadString
+
+              Case SqlDbType.DateTime, SqlDbType.SmallDateTime
+                'read in the ticks
+                Try
+                  ticks = Data.ReadInt64
+
+                  dr(fields(index).Name) = New Date(ticks)
+                Catch ex As Exception
+                  Throw New Exception("DateTime parsing error.  Ticks: " & ticks.ToString, ex)
+                End Try
+
+              Case SqlDbType.Decimal, SqlDbType.Money, SqlDbType.SmallMoney
+                dr(fields(index).Name) = Data.ReadDecimal
+
+              Case SqlDbType.Int
+                dr(fields(index).Name) = Data.ReadInt32
+
+              Case SqlDbType.Float
+                dr(fields(index).Name) = Data.ReadDouble
+
+              Case SqlDbType.SmallInt
+                dr(fields(index).Name) = Data.ReadInt16
+
+              Case SqlDbType.TinyInt
+                dr(fields(index).Name) = Data.ReadByte
+
+              Case SqlDbType.Real
+                dr(fields(index).Name) = Data.ReadSingle
+
+              Case SqlDbType.UniqueIdentifier
+                'The long term solution here will be to put the guid directly on the disk
+                'but for how this is simply reading/writing out to a string.
+                dr(fields(index).Name) = New Guid(Data.ReadString)
+
+            End Select
+
+          Next
+
+          'increment the record count
+          currentRecordCount += 1
+
+          'increment the progress pointer
+          _ProgressPointer += 1
+
+          'only add a row when we are ready to write data
+          rowsToInsert.Add(dr)
+
+          'write the data and report progress every 100 times
+          If Me._ProgressPointer Mod 100 = 0 Then
+
+            DDProgressReport(tableName, currentRecordCount, CType(recordCount, Integer), GetProgressPercent(False, 1))
+
+            bulkInserter.WriteToServer(rowsToInsert.ToArray)
+            rowsToInsert.Clear()
+
+            'Report the progress; the pointer already counts each record
+            Raise_ProgressChanged(GetProgressPercent(False, 1))
+          End If
+
+        Loop
+
+        'write out any remaining data
+        If rowsToInsert.Count > 0 Then
           bulkInserter.WriteToServer(rowsToInsert.ToArray)
-          rowsToInsert.Clear()
-
-          'Report the progress; the pointer already counts each record
-          Raise_ProgressChanged(GetProgressPercent(False, 1))
         End If
+      Finally
+        'close the file handle
+        Data.Close()
 
-      Loop
+        bulkInserter.Close()
+      End Try
 
-      'write out any remaining data
-      If rowsToInsert.Count > 0 Then
-        bulkInserter.WriteToServer(rowsToInsert.ToArray)
-      End If
-
-      'close the file handle
-      Data.Close()
-
-      bulkInserter.Close()
       dataTable.Dispose()
 
       Return CType(recordCount, Integer)
@@ -574,8 +581,8 @@ Namespace SQL
       Dim databaseName As String
       Dim pk As Integer
 
-      ' Any exception goes straight to RaiseError. Foreign keys are turned back on, and DDComplete
-      ' runs, only when every table loads. The connection is closed either way.
+      ' Any exception goes straight to RaiseError. Foreign keys are turned back on either way, but
+      ' DDComplete runs only when every table loads. The connection is closed either way.
       Try
 
         'open the connection
@@ -598,35 +605,38 @@ Namespace SQL
           End If
         Next
 
-        'turn off the constraints
-        For Each databaseName In databases
-          TurnOffAllForeignKeys(databaseName)
-        Next
+        ' The keys are turned back on even when a table fails to load.
+        Try
+          'turn off the constraints
+          For Each databaseName In databases
+            TurnOffAllForeignKeys(databaseName)
+          Next
 
-        ' Tables load in _DeployDataPKs order. For InsertMergeWithStoredPrimaryKeys a parent table
-        ' must come before its children, because a child looks up the parent's key map in
-        ' _StoredOffPKs.
-        For Each pk In _DeployDataPKs
+          ' Tables load in _DeployDataPKs order. For InsertMergeWithStoredPrimaryKeys a parent table
+          ' must come before its children, because a child looks up the parent's key map in
+          ' _StoredOffPKs.
+          For Each pk In _DeployDataPKs
 
-          dataTableRow = _DeployDataDS.Tables(0).Select("dd_pk=" & pk.ToString)(0)
+            dataTableRow = _DeployDataDS.Tables(0).Select("dd_pk=" & pk.ToString)(0)
 
-          'make a decision based on the type
-          Select Case CType(dataTableRow("dd_type"), DBEDeploymentDataImportType)
+            'make a decision based on the type
+            Select Case CType(dataTableRow("dd_type"), DBEDeploymentDataImportType)
 
-            Case DBEDeploymentDataImportType.XML
-              DeployDataXML(dataTableRow)
+              Case DBEDeploymentDataImportType.XML
+                DeployDataXML(dataTableRow)
 
-            Case DBEDeploymentDataImportType.SQL
-              DeployDataSQL(dataTableRow)
+              Case DBEDeploymentDataImportType.SQL
+                DeployDataSQL(dataTableRow)
 
-          End Select
+            End Select
 
-        Next
-
-        'turn on the constraints
-        For Each databaseName In databases
-          TurnOnAllForeignKeys(databaseName)
-        Next
+          Next
+        Finally
+          'turn on the constraints
+          For Each databaseName In databases
+            TurnOnAllForeignKeys(databaseName)
+          Next
+        End Try
 
         DDComplete()
 
@@ -685,11 +695,13 @@ Namespace SQL
         'ensure the databases
         EnsureDatabases()
 
+      Catch ex As Exception
+        RaiseError("Error Deploying Meta-Data", "An error occurred while deploying the meta-data to the server.", GetProgressPercent(False, 1), DBEObjectType.Server, ex)
+      Finally
+
         'close everything out
         Close()
 
-      Catch ex As Exception
-        RaiseError("Error Deploying Meta-Data", "An error occurred while deploying the meta-data to the server.", GetProgressPercent(False, 1), DBEObjectType.Server, ex)
       End Try
 
     End Sub
@@ -720,9 +732,8 @@ Namespace SQL
 
             'if there's a pre-create step, execute it.
             If Not String.IsNullOrEmpty(sprocInfo.sp_precreate) Then
-              ' Replace removes every "GO" substring, case-sensitive, so the pre-create text runs
-              ' as one batch.
-              With New SqlCommand(sprocInfo.sp_precreate.Replace("GO", String.Empty), _Connection)
+              ' The GO lines are removed, so the pre-create text runs as one batch.
+              With New SqlCommand(String.Join(vbCrLf, SplitBatchOnGo(sprocInfo.sp_precreate)), _Connection)
 
                 .ExecuteNonQuery()
 
@@ -770,7 +781,7 @@ Namespace SQL
 
           'if there's a pre-create step, execute it.
           If Not String.IsNullOrEmpty(udfInfo.udf_PreCreate) Then
-            With New SqlCommand(udfInfo.udf_PreCreate.Replace("GO", String.Empty), _Connection)
+            With New SqlCommand(String.Join(vbCrLf, SplitBatchOnGo(udfInfo.udf_PreCreate)), _Connection)
 
               .ExecuteNonQuery()
 

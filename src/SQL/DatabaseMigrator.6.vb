@@ -184,9 +184,12 @@ Namespace SQL
                 Dim postDeployScript() As String
                 postDeployScript = SplitBatchOnGo(ai.as_PostDeployScript)
                 For Each ppCommand As String In postDeployScript
-                    ' Each GO-separated batch is sent on its own and prefixed with USE, so it runs
-                    ' in this database whatever the connection's current database is.
-                    sqlCommand.CommandText = "USE [" & Db.Name.Replace("]", "]]") & "];" & ppCommand
+                    ' Each GO-separated batch is sent on its own after a USE of its own, so it runs
+                    ' in this database whatever the connection's current database is, and a CREATE
+                    ' PROCEDURE, FUNCTION or TRIGGER stays first in its batch.
+                    sqlCommand.CommandText = "USE [" & Db.Name.Replace("]", "]]") & "];"
+                    sqlCommand.ExecuteNonQuery()
+                    sqlCommand.CommandText = ppCommand
                     sqlCommand.ExecuteNonQuery()
                 Next
 
@@ -582,12 +585,13 @@ Namespace SQL
                         Dim script As String
                         sc = _ScriptsToExecute.GetEnumerator()
                         ' Each queued script runs against the table's database on its own, and an
-                        ' exception from one does not stop the rest.
+                        ' exception from one is reported but does not stop the rest.
                         While sc.MoveNext()
                             script = sc.Current
                             Try
                                 tbl.Parent.ExecuteNonQuery(script)
-                            Catch
+                            Catch ex As Exception
+                                AlterFailed(DBEObjectType.Table, ti.tbl_name, GetProgressPercent(False, 1), ex)
                             End Try
                         End While
                     End If

@@ -173,11 +173,14 @@ Namespace SQL
       Dim Pkg As PackageFile = New PackageFile(PkgPath, True, False, PkgPassword, CompressionType.Default)
       Dim DatabasesDS As DataSet = Nothing
 
-      Pkg.ExtractFiles(Pkg.GetIndexesByFilename("Databases.xml"), PackageExtractionType.Overwrite, GetTemporaryFolder(), True)
-      ' The package is closed before the extracted XML is parsed. The file path is built by
-      ' joining the folder and the file name directly, so the folder value must end with a
-      ' separator.
-      Pkg.Close()
+      Try
+        Pkg.ExtractFiles(Pkg.GetIndexesByFilename("Databases.xml"), PackageExtractionType.Overwrite, GetTemporaryFolder(), True)
+      Finally
+        ' The package is closed before the extracted XML is parsed. The file path is built by
+        ' joining the folder and the file name directly, so the folder value must end with a
+        ' separator.
+        Pkg.Close()
+      End Try
 
       CreateDataSetFromXML(DatabasesDS, GetTemporaryFolder() & "Databases.xml")
 
@@ -199,8 +202,11 @@ Namespace SQL
 
       Pkg.FileOpenAccess = FileAccess.Read
       Pkg.Open(MetaDataPkgPathAndFileName, True, False, PkgPassword, CompressionType.Default)
-      Pkg.ExtractFiles(Pkg.GetIndexesByFilename("DeploymentData.xml"), PackageExtractionType.Overwrite, GetTemporaryFolder(), True)
-      Pkg.Close()
+      Try
+        Pkg.ExtractFiles(Pkg.GetIndexesByFilename("DeploymentData.xml"), PackageExtractionType.Overwrite, GetTemporaryFolder(), True)
+      Finally
+        Pkg.Close()
+      End Try
 
       CreateDataSetFromXML(DeployDS, GetTemporaryFolder() & "DeploymentData.xml")
 

@@ -314,6 +314,8 @@ Namespace SQL
                 'Retrieve the name of every view.
                 ReturnList.Add(CStr(FileReader("Schema")) & "." & CStr(FileReader("Name")))
             End While
+            ' The open reader keeps the shared connection busy until it is closed.
+            FileReader.Close()
 
             'Pass back the list.
             Return ReturnList
@@ -364,12 +366,12 @@ Namespace SQL
             MoveTblCmd.ExecuteNonQuery()
 
             'Ensure that the copy actually worked.
-            Dim TblCntCmd As New SqlCommand("SELECT COUNT(*) FROM [" & TableName.Replace("]", "]]") & "]", _Connection)
+            Dim TblCntCmd As New SqlCommand("SELECT COUNT(*) FROM [" & TableOwner.Name.Replace("]", "]]") & "].[" & TblInfo.tbl_schema.Replace("]", "]]") & "].[" & TableName.Replace("]", "]]") & "]", _Connection)
             TblCntCmd.CommandTimeout = 3600
             TblCnt = CLng(TblCntCmd.ExecuteScalar)
 
             'Get the table count of the temp table.
-            Dim TempCntCmd As New SqlCommand("SELECT COUNT(*) FROM [" & NewTableName.Replace("]", "]]") & "]", _Connection)
+            Dim TempCntCmd As New SqlCommand("SELECT COUNT(*) FROM [" & TableOwner.Name.Replace("]", "]]") & "].[" & TblInfo.tbl_schema.Replace("]", "]]") & "].[" & NewTableName.Replace("]", "]]") & "]", _Connection)
             TempCntCmd.CommandTimeout = 3600
             TempCnt = CLng(TempCntCmd.ExecuteScalar)
 
@@ -626,6 +628,9 @@ Namespace SQL
 
             'Now let's check if the max size is correct, again pass false if it's different.
             If Df.MaxSize < 0 AndAlso DfInfo.fil_maxfilesize > 0 Then
+                Df.MaxSize = CDbl(DfInfo.fil_maxfilesize * 1024D)
+                FileVerified = False
+            ElseIf Df.MaxSize > 0 AndAlso DfInfo.fil_maxfilesize > 0 AndAlso Df.MaxSize <> CDbl(DfInfo.fil_maxfilesize * 1024D) Then
                 Df.MaxSize = CDbl(DfInfo.fil_maxfilesize * 1024D)
                 FileVerified = False
             ElseIf Df.MaxSize > 0 AndAlso DfInfo.fil_maxfilesize <= 0 Then

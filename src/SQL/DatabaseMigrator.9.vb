@@ -367,7 +367,7 @@ Partial Public Class DatabaseMigrator
 
             Try
                 'Get the column's information.
-                fldInfo = New FieldInfo(_FieldsDS.Tables(0).Select("fld_tbl_pk=" & TblInfo.tbl_pk & " AND fld_name='" & Col.Name & "'")(0))
+                fldInfo = New FieldInfo(_FieldsDS.Tables(0).Select("fld_tbl_pk=" & TblInfo.tbl_pk & " AND fld_name='" & Col.Name.Replace("'", "''") & "'")(0))
 
                 'Call verify column to verify the column, and get information it may need to be altered.
                 If Not VerifyColumn(Col, fldInfo, drPropertiesRow) Then

@@ -5,21 +5,27 @@ Namespace SQL
     Inherits DataRowWrapper
     ''' <summary>
     ''' Matches varchar(max) written plainly, with only the type bracketed, or wholly bracketed. It
-    ''' matches only after a space or at a line start, so "(varchar(max)" following a parenthesis or
-    ''' tab is not replaced.
+    ''' matches only after white space, an opening parenthesis or at a line start, so the
+    ''' "varchar(max)" inside "nvarchar(max)" is not replaced.
     ''' </summary>
     Private Shared ReadOnly _VarCharRegex As _
-       New Regex("(?<=( |^))(varchar\(max\)|\[varchar\]\(max\)|\[varchar\(max\)\])", _
+       New Regex("(?<=([\s(]|^))(varchar\(max\)|\[varchar\]\(max\)|\[varchar\(max\)\])", _
            RegexOptions.IgnoreCase Or RegexOptions.Compiled Or RegexOptions.Multiline)
 
     Private Shared ReadOnly _NVarCharRegex As _
-       New Regex("(?<=( |^))(nvarchar\(max\)|\[nvarchar\]\(max\)|\[nvarchar\(max\)\])", _
+       New Regex("(?<=([\s(]|^))(nvarchar\(max\)|\[nvarchar\]\(max\)|\[nvarchar\(max\)\])", _
            RegexOptions.IgnoreCase Or RegexOptions.Compiled Or RegexOptions.Multiline)
 
     Private Shared ReadOnly _VarBinaryRegex As _
-       New Regex("(?<=( |^))(varbinary\(max\)|\[varbinary\]\(max\)|\[varbinary\(max\)\])", _
+       New Regex("(?<=([\s(]|^))(varbinary\(max\)|\[varbinary\]\(max\)|\[varbinary\(max\)\])", _
            RegexOptions.IgnoreCase Or RegexOptions.Compiled Or RegexOptions.Multiline)
 
+    ''' <summary>
+    ''' The text from RETURNS up to the AS that ends the RETURNS clause, where WITH SCHEMABINDING
+    ''' belongs.
+    ''' </summary>
+    Private Shared ReadOnly _ReturnsClauseRegex As _
+       New Regex("\bRETURNS\b[\s\S]*?(?=\bAS\b)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     Public Sub New(ByVal Data As DataRow)
       MyBase.New(Data)
@@ -34,8 +40,8 @@ Namespace SQL
       Dim sql As String = String.Empty
 
       sql &= createOrAlter & " FUNCTION [" & udf_Schema & "].[" & udf_Name & "] "
-      If udf_BindToSchema Then sql &= " WITH SCHEMABINDING "
       sql &= udf_Procedure
+      If udf_BindToSchema Then sql = _ReturnsClauseRegex.Replace(sql, "$0WITH SCHEMABINDING ", 1)
 
       'SQL2000 support - can't have MAX data type.
       If Not isSqlServer2005 Then

@@ -31,6 +31,8 @@ Namespace SQL
         Public Name As String
         Public DataType As SqlDbType
         Public Size As Integer
+        Public Precision As Integer
+        Public Scale As Integer
         Public IsPrimaryKey As Boolean
     End Structure
 

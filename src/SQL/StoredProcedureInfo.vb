@@ -5,14 +5,13 @@ Namespace SQL
 		Inherits DataRowWrapper
 
         ''' <summary>
-        ''' The lookbehind needs a space or a line start before the type. This keeps the pattern
-        ''' from matching the "varchar(max)" inside "nvarchar(max)" or "[nvarchar]", so the three
-        ''' replacements can run in any order. A type placed directly after "(" or a tab is left
-        ''' unchanged.
+        ''' The lookbehind needs white space, an opening parenthesis or a line start before the type.
+        ''' This keeps the pattern from matching the "varchar(max)" inside "nvarchar(max)" or
+        ''' "[nvarchar]", so the three replacements can run in any order.
         ''' </summary>
-        Private Shared ReadOnly _VarCharRegex As New Regex("(?<=( |^))(varchar\(max\)|\[varchar\]\(max\)|\[varchar\(max\)\])", RegexOptions.Compiled Or RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-        Private Shared ReadOnly _NVarCharRegex As New Regex("(?<=( |^))(nvarchar\(max\)|\[nvarchar\]\(max\)|\[nvarchar\(max\)\])", RegexOptions.Compiled Or RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-        Private Shared ReadOnly _VarBinaryRegex As New Regex("(?<=( |^))(varbinary\(max\)|\[varbinary\]\(max\)|\[varbinary\(max\)\])", RegexOptions.Compiled Or RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        Private Shared ReadOnly _VarCharRegex As New Regex("(?<=([\s(]|^))(varchar\(max\)|\[varchar\]\(max\)|\[varchar\(max\)\])", RegexOptions.Compiled Or RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        Private Shared ReadOnly _NVarCharRegex As New Regex("(?<=([\s(]|^))(nvarchar\(max\)|\[nvarchar\]\(max\)|\[nvarchar\(max\)\])", RegexOptions.Compiled Or RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        Private Shared ReadOnly _VarBinaryRegex As New Regex("(?<=([\s(]|^))(varbinary\(max\)|\[varbinary\]\(max\)|\[varbinary\(max\)\])", RegexOptions.Compiled Or RegexOptions.IgnoreCase Or RegexOptions.Multiline)
 
         Public Sub New(Data As DataRow)
 			MyBase.New(Data)

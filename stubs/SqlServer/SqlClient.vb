@@ -220,6 +220,10 @@ Namespace Microsoft.Data.SqlClient
                 Return _Result.Rows(_Row)(name)
             End Get
         End Property
+
+        ''' <summary>The rows were read in full when the command ran, so nothing stays open on the connection.</summary>
+        Public Sub Close()
+        End Sub
     End Class
 
     Public NotInheritable Class SqlBulkCopy
