@@ -338,7 +338,7 @@ Namespace SQL
             Next
 
             'Remove any databases deleted.
-            Dim listColumns() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=1 AND dbh_type=1")
+            Dim listColumns() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_type=" & CInt(DBEObjectType.Database).ToString)
             ' Databases listed in the history rows are dropped only if they can still be found by
             ' their pk.
             For Each drHistory As DataRow In listColumns
@@ -611,7 +611,7 @@ Namespace SQL
             Next
 
             'Remove any tables deleted.
-            Dim listColumns() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=1 AND dbh_typeparentpk=" & DbInfo.db_pk & " AND dbh_type=2")
+            Dim listColumns() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_typeparentpk=" & DbInfo.db_pk & " AND dbh_type=" & CInt(DBEObjectType.Table).ToString)
             For Each drHistory As DataRow In listColumns
                 Dim hiHistory As New HistoryInfo(drHistory)
 

@@ -43,16 +43,16 @@ Partial Public Class DatabaseMigrator
         ' For FILESTREAM data containers, skip file-level growth/size properties
         If Not isFileStream Then
             Select Case DfInfo.fil_growthtype
-                Case 2 'MB
+                Case DBESQLGrowthType.Megabytes
                     returnDF.GrowthType = FileGrowthType.KB
                     ' Growth stored in MB is set as KB, e.g. 10 MB becomes 10240 KB.
                     returnDF.Growth = Convert.ToDouble(DfInfo.fil_growthamt * 1024)
 
-                Case 1 'Percent
+                Case DBESQLGrowthType.Percent
                     returnDF.GrowthType = FileGrowthType.Percent
                     returnDF.Growth = Convert.ToDouble(DfInfo.fil_growthamt)
 
-                Case 0 'None
+                Case DBESQLGrowthType.None
                     returnDF.GrowthType = FileGrowthType.None
             End Select
 
