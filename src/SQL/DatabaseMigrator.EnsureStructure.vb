@@ -338,10 +338,10 @@ Namespace SQL
             Next
 
             'Remove any databases deleted.
-            Dim listColumns() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_type=" & CInt(DBEObjectType.Database).ToString)
+            Dim deletedDatabases() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_type=" & CInt(DBEObjectType.Database).ToString)
             ' Databases listed in the history rows are dropped only if they can still be found by
             ' their pk.
-            For Each drHistory As DataRow In listColumns
+            For Each drHistory As DataRow In deletedDatabases
                 Dim hiHistory As New HistoryInfo(drHistory)
 
                 Dim objDB As Database = FindDatabase(hiHistory.dbh_typepk)
@@ -369,26 +369,26 @@ Namespace SQL
             ' Filegroups are created or altered first, and the default is switched afterwards
             ' because SetDefaultFileGroup needs the filegroup to exist.
             For Each FgRow As DataRow In _FileGroupsDS.Tables(0).Select("fg_db_pk=" & DbInfo.db_pk)
-                Dim file As Microsoft.SqlServer.Management.Smo.FileGroup
-                Dim fi As New FileGroupInfo(FgRow)
+                Dim fileGroup As Microsoft.SqlServer.Management.Smo.FileGroup
+                Dim fgInfo As New FileGroupInfo(FgRow)
 
-                If Not FgParent.FileGroups.Contains(fi.fg_name) Then
-                    file = CreateSmoFileGroup(FgParent, fi, DbInfo)
-                    CreateSmoObject(file, fi.fg_name, DBEObjectType.DatabaseBackgroundThread)
+                If Not FgParent.FileGroups.Contains(fgInfo.fg_name) Then
+                    fileGroup = CreateSmoFileGroup(FgParent, fgInfo, DbInfo)
+                    CreateSmoObject(fileGroup, fgInfo.fg_name, DBEObjectType.DatabaseBackgroundThread)
                 Else
-                    file = FgParent.FileGroups(fi.fg_name)
-                    file.Refresh()
+                    fileGroup = FgParent.FileGroups(fgInfo.fg_name)
+                    fileGroup.Refresh()
 
-                    If Not VerifyFileGroup(file, fi, DbInfo) Then
+                    If Not VerifyFileGroup(fileGroup, fgInfo, DbInfo) Then
 
-                        AlterSmoObject(file, fi.fg_name, DBEObjectType.DatabaseBackgroundThread)
+                        AlterSmoObject(fileGroup, fgInfo.fg_name, DBEObjectType.DatabaseBackgroundThread)
                     End If
                 End If
 
                 ' The comparison ignores case, so a default whose name differs only in case is not
                 ' reset.
-                If fi.fg_default AndAlso Not FgParent.DefaultFileGroup.Equals(fi.fg_name, StringComparison.OrdinalIgnoreCase) Then
-                    FgParent.SetDefaultFileGroup(fi.fg_name)
+                If fgInfo.fg_default AndAlso Not FgParent.DefaultFileGroup.Equals(fgInfo.fg_name, StringComparison.OrdinalIgnoreCase) Then
+                    FgParent.SetDefaultFileGroup(fgInfo.fg_name)
                 End If
 
                 IncrementProgress()
@@ -415,7 +415,7 @@ Namespace SQL
 
         Private Sub EnsureIndexes(ByVal IdxParent As Table, ByVal TblInfo As TableInfo)
             Dim idx As Index
-            Dim ri As IndexInfo
+            Dim idxInfo As IndexInfo
 
             'Create a comparable list of index names
             Dim indexes As New List(Of String)
@@ -445,18 +445,18 @@ Namespace SQL
 
             ' Existing indexes are verified and altered in place. Missing ones are created.
             For Each dr As DataRow In _IndexesDS.Tables(0).Select("idx_tbl_pk=" & TblInfo.tbl_pk.ToString)
-                ri = New IndexInfo(dr)
+                idxInfo = New IndexInfo(dr)
 
-                If IdxParent.Indexes.Contains(ri.idx_name) Then
-                    idx = IdxParent.Indexes(ri.idx_name)
+                If IdxParent.Indexes.Contains(idxInfo.idx_name) Then
+                    idx = IdxParent.Indexes(idxInfo.idx_name)
 
-                    If Not VerifyIndex(idx, IdxParent, ri) Then
-                        AlterSmoObject(idx, ri.idx_name, DBEObjectType.Index)
+                    If Not VerifyIndex(idx, IdxParent, idxInfo) Then
+                        AlterSmoObject(idx, idxInfo.idx_name, DBEObjectType.Index)
                     End If
                 Else
                     'Create the index
-                    idx = CreateSmoIndex(IdxParent, ri)
-                    CreateSmoObject(idx, ri.idx_name, DBEObjectType.Index)
+                    idx = CreateSmoIndex(IdxParent, idxInfo)
+                    CreateSmoObject(idx, idxInfo.idx_name, DBEObjectType.Index)
                 End If
 
                 IncrementProgress()
@@ -499,9 +499,9 @@ Namespace SQL
 
             'Create a comparable list of foreign key names
             For Each dr As DataRow In _RelationshipsDS.Tables(0).Select("rl_foreignkeytable=" & TblInfo.tbl_pk.ToString)
-                Dim ii As New RelationshipInfo(dr)
+                Dim keyInfo As New RelationshipInfo(dr)
 
-                keys.Add(ii.rl_name)
+                keys.Add(keyInfo.rl_name)
             Next
 
             'Find out which foreign keys need to be dropped
@@ -598,12 +598,12 @@ Namespace SQL
 
                     ' Every table must reference an existing filegroup row by fg_pk. With no
                     ' match, indexing the empty result throws.
-                    Dim fi As New FileGroupInfo(_FileGroupsDS.Tables(0).Select("fg_pk=" & ti.tbl_filegroup.ToString)(0))
+                    Dim fgInfo As New FileGroupInfo(_FileGroupsDS.Tables(0).Select("fg_pk=" & ti.tbl_filegroup.ToString)(0))
 
                     ' The filegroup name comparison is case-sensitive.
-                    If Not tbl.FileGroup.Equals(fi.fg_name) Then
+                    If Not tbl.FileGroup.Equals(fgInfo.fg_name) Then
                         PrepareTableForAlter(tbl)
-                        MoveTableToFileGroup(TblParent, ti, fi.fg_name)
+                        MoveTableToFileGroup(TblParent, ti, fgInfo.fg_name)
                     End If
                 End If
 
@@ -611,8 +611,8 @@ Namespace SQL
             Next
 
             'Remove any tables deleted.
-            Dim listColumns() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_typeparentpk=" & DbInfo.db_pk & " AND dbh_type=" & CInt(DBEObjectType.Table).ToString)
-            For Each drHistory As DataRow In listColumns
+            Dim deletedTables() As DataRow = _HistoryDS.Tables(0).Select("dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_typeparentpk=" & DbInfo.db_pk & " AND dbh_type=" & CInt(DBEObjectType.Table).ToString)
+            For Each drHistory As DataRow In deletedTables
                 Dim hiHistory As New HistoryInfo(drHistory)
 
                 Dim tblTable As Table = FindTable(hiHistory.dbh_typepk)

@@ -308,14 +308,14 @@ Namespace SQL
 
 
             'Proces the data reader.
-            Dim FileReader As SqlDataReader = SchemaViewCmd.ExecuteReader
+            Dim reader As SqlDataReader = SchemaViewCmd.ExecuteReader
             Dim ReturnList As New List(Of String)
-            While FileReader.Read
+            While reader.Read
                 'Retrieve the name of every view.
-                ReturnList.Add(CStr(FileReader("Schema")) & "." & CStr(FileReader("Name")))
+                ReturnList.Add(CStr(reader("Schema")) & "." & CStr(reader("Name")))
             End While
             ' The open reader keeps the shared connection busy until it is closed.
-            FileReader.Close()
+            reader.Close()
 
             'Pass back the list.
             Return ReturnList
@@ -590,7 +590,7 @@ Namespace SQL
             Next CurTable
         End Sub
 
-        Private Sub UnhandledExceptionEventArgs(ByVal sender As Object, ByVal e As System.UnhandledExceptionEventArgs)
+        Private Sub CurrentDomain_UnhandledException(ByVal sender As Object, ByVal e As System.UnhandledExceptionEventArgs)
             ' Progress 0 and the Database object type are used because no specific object is known
             ' at this point.
             RaiseError("Error Deploying to Server", CType(e.ExceptionObject, Exception).Message, 0, DBEObjectType.Database, CType(e.ExceptionObject, Exception))

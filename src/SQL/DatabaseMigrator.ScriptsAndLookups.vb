@@ -460,7 +460,7 @@ Namespace SQL
     End Function
 
     Private Function FindDeletedObject(ObjectPK As Integer, ObjectType As DBEObjectType) As NamedSmoObject
-      Dim DbInfo As HistoryInfo
+      Dim histInfo As HistoryInfo
       Dim Dbh As Database
       Dim ObjName As String
       Dim SchemaName As String
@@ -473,12 +473,12 @@ Namespace SQL
       data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Deletion).ToString & " AND dbh_type=" & CInt(ObjectType).ToString)
 
       If data.Length > 0 Then
-        DbInfo = New HistoryInfo(data(0))
+        histInfo = New HistoryInfo(data(0))
 
         ' Only tables, databases and columns are searched. Any other type returns Nothing.
         Select Case ObjectType
           Case DBEObjectType.Table
-            Dbh = FindDatabase(DbInfo.dbh_typeparentpk)
+            Dbh = FindDatabase(histInfo.dbh_typeparentpk)
             If Dbh Is Nothing Then
               Return Nothing
             End If
@@ -486,7 +486,7 @@ Namespace SQL
             ' The old name is read as "schema.name". "sales.Orders" gives schema sales and table
             ' Orders, while a bare "Orders" means dbo.Orders. With more than one dot, only the
             ' first two parts are used.
-            DotParts = DbInfo.dbh_oldname.Split(New Char() {"."c}, StringSplitOptions.RemoveEmptyEntries)
+            DotParts = histInfo.dbh_oldname.Split(New Char() {"."c}, StringSplitOptions.RemoveEmptyEntries)
             If DotParts.Length > 1 Then
               SchemaName = DotParts(0)
               ObjName = DotParts(1)
@@ -499,25 +499,25 @@ Namespace SQL
               Return Dbh.Tables(ObjName, SchemaName)
             Else
               'Table may have been renamed
-              Return FindRenamedObject(DbInfo.dbh_typepk, DbInfo.dbh_typeparentpk, DBEObjectType.Table)
+              Return FindRenamedObject(histInfo.dbh_typepk, histInfo.dbh_typeparentpk, DBEObjectType.Table)
             End If
 
           Case DBEObjectType.Database
-            If _SQLServer.Databases.Contains(DbInfo.dbh_oldname) = True Then
-              Return _SQLServer.Databases(DbInfo.dbh_oldname)
+            If _SQLServer.Databases.Contains(histInfo.dbh_oldname) = True Then
+              Return _SQLServer.Databases(histInfo.dbh_oldname)
             Else
               'Database may have been renamed
-              Return FindRenamedObject(DbInfo.dbh_typepk, DbInfo.dbh_typeparentpk, DBEObjectType.Database)
+              Return FindRenamedObject(histInfo.dbh_typepk, histInfo.dbh_typeparentpk, DBEObjectType.Database)
             End If
 
           Case DBEObjectType.Column
-            Table = FindTable(DbInfo.dbh_typeparentpk)
+            Table = FindTable(histInfo.dbh_typeparentpk)
             If Table IsNot Nothing Then
-              If Table.Columns.Contains(DbInfo.dbh_oldname) = True Then
-                Return Table.Columns(DbInfo.dbh_oldname)
+              If Table.Columns.Contains(histInfo.dbh_oldname) = True Then
+                Return Table.Columns(histInfo.dbh_oldname)
               Else
                 'Column may have been renamed
-                Return FindRenamedObject(DbInfo.dbh_typepk, DbInfo.dbh_typeparentpk, DBEObjectType.Column)
+                Return FindRenamedObject(histInfo.dbh_typepk, histInfo.dbh_typeparentpk, DBEObjectType.Column)
               End If
             End If
 
@@ -529,7 +529,7 @@ Namespace SQL
 
     Private Function FindRenamedObject(ObjectPK As Integer, ParentPK As Integer, ObjectType As DBEObjectType) As NamedSmoObject
       Dim data() As DataRow
-      Dim DbInfo As HistoryInfo
+      Dim histInfo As HistoryInfo
       Dim Dbh As Database
       Dim Table As Table
       Dim DotParts() As String
@@ -543,9 +543,9 @@ Namespace SQL
           ' Rename records are tried in row order, and the first old name that still exists on the
           ' server wins.
           For Each dataRow As DataRow In data
-            DbInfo = New HistoryInfo(dataRow)
-            If _SQLServer.Databases.Contains(DbInfo.dbh_oldname) = True Then
-              Return _SQLServer.Databases(DbInfo.dbh_oldname)
+            histInfo = New HistoryInfo(dataRow)
+            If _SQLServer.Databases.Contains(histInfo.dbh_oldname) = True Then
+              Return _SQLServer.Databases(histInfo.dbh_oldname)
             End If
           Next
 
@@ -557,9 +557,9 @@ Namespace SQL
             data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Table).ToString & " AND dbh_typeparentpk=" & ParentPK.ToString)
 
             For Each dataRow As DataRow In data
-              DbInfo = New HistoryInfo(dataRow)
+              histInfo = New HistoryInfo(dataRow)
 
-              DotParts = DbInfo.dbh_oldname.Split(New Char() {"."c}, StringSplitOptions.RemoveEmptyEntries)
+              DotParts = histInfo.dbh_oldname.Split(New Char() {"."c}, StringSplitOptions.RemoveEmptyEntries)
               If DotParts.Length > 1 Then
                 SchemaName = DotParts(0)
                 TblName = DotParts(1)
@@ -581,10 +581,10 @@ Namespace SQL
             data = _HistoryDS.Tables(0).Select("dbh_typepk=" & ObjectPK.ToString & " AND dbh_historytype=" & CInt(DBEHistoryType.Rename).ToString & " AND dbh_type=" & CInt(DBEObjectType.Column).ToString & " AND dbh_typeparentpk=" & ParentPK.ToString)
 
             For Each dataRow As DataRow In data
-              DbInfo = New HistoryInfo(dataRow)
+              histInfo = New HistoryInfo(dataRow)
 
-              If Table.Columns.Contains(DbInfo.dbh_oldname) = True Then
-                Return Table.Columns(DbInfo.dbh_oldname)
+              If Table.Columns.Contains(histInfo.dbh_oldname) = True Then
+                Return Table.Columns(histInfo.dbh_oldname)
               End If
             Next
           End If

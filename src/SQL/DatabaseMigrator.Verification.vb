@@ -406,7 +406,7 @@ Partial Public Class DatabaseMigrator
 #Region "Declarations"
         Dim IdxCol As Smo.IndexedColumn
         Dim dbIndexDesc As Boolean
-        Dim indexVerified As Boolean = False
+        Dim indexChanged As Boolean = False
         Dim idx_fieldlist As New Generic.List(Of String)
         Dim removeList As New Generic.List(Of String)
 
@@ -415,24 +415,23 @@ Partial Public Class DatabaseMigrator
         'First set the idx as clustered or not clustered depending on its db setting.
         Idx.Refresh()
         Idx.IndexedColumns.Refresh()
-        ' In this method indexVerified means "something changed"; the return inverts it, so True
-        ' means the index already matched.
+        ' The return inverts indexChanged, so True means the index already matched.
         If Idx.IsClustered <> IdxInfo.idx_clustered Then
             Idx.IsClustered = IdxInfo.idx_clustered
-            indexVerified = True
+            indexChanged = True
         End If
 
 
         'Check to see if idx is marked as ignore duplicate keys.
         If Idx.IgnoreDuplicateKeys <> IdxInfo.idx_ignoreduplicatekey Then
             Idx.IgnoreDuplicateKeys = IdxInfo.idx_ignoreduplicatekey
-            indexVerified = True
+            indexChanged = True
         End If
 
         'Check to see if idx is unique.
         If Idx.IsUnique <> IdxInfo.idx_unique Then
             Idx.IsUnique = IdxInfo.idx_unique
-            indexVerified = True
+            indexChanged = True
         End If
 
         'Check the fill factor and the pad index factor.
@@ -441,11 +440,11 @@ Partial Public Class DatabaseMigrator
             ' index is set together with it, and the separate check below still runs.
             Idx.FillFactor = Convert.ToByte(IdxInfo.idx_fillfactor)
             Idx.PadIndex = IdxInfo.idx_padindex
-            indexVerified = True
+            indexChanged = True
         End If
         If Not Idx.PadIndex = IdxInfo.idx_padindex Then
             Idx.PadIndex = IdxInfo.idx_padindex
-            indexVerified = True
+            indexChanged = True
         End If
 
         'Then iterate through each of the fields in the index dataset, set the descending properties and add the
@@ -483,13 +482,13 @@ Partial Public Class DatabaseMigrator
                 IdxCol = Idx.IndexedColumns(fldInfo.fld_name)
                 If IdxCol.Descending <> dbIndexDesc Then
                     IdxCol.Descending = dbIndexDesc
-                    indexVerified = True
+                    indexChanged = True
                 End If
             Else
                 'Column doesn't exist in the index. Need to add it to the index after setting its ascending/descending flag.
                 IdxCol = New Smo.IndexedColumn(Idx, fldInfo.fld_name, dbIndexDesc)
                 Idx.IndexedColumns.Add(IdxCol)
-                indexVerified = True
+                indexChanged = True
             End If
 
         Next
@@ -511,13 +510,13 @@ Partial Public Class DatabaseMigrator
         End If
 
         'Return the value.
-        Return indexVerified = False
+        Return indexChanged = False
     End Function
 
     Private Function VerifyRelationship(ByVal Key As Smo.ForeignKey, ByVal KeyInfo As RelationshipInfo) As Boolean
 
 #Region "Declarations"
-        Dim RelVerified As Boolean = False
+        Dim RelChanged As Boolean = False
         Dim tblInfo As TableInfo
         Dim fldInfo As FieldInfo
         Dim dbPrimaryTable As String
@@ -538,48 +537,47 @@ Partial Public Class DatabaseMigrator
         'done with string comparisons and the whole string needs to equal.
         If Not Key.ReferencedTable.Equals(dbPrimaryTable, StringComparison.OrdinalIgnoreCase) Then
             Key.ReferencedTable = dbPrimaryTable
-            RelVerified = True
+            RelChanged = True
         End If
         ' Only the first key column is compared, so on a multi-column key the other columns are
         ' never checked.
         Dim kCol As Smo.ForeignKeyColumn = Key.Columns.Item(0)
         If Not kCol.ReferencedColumn.Equals(dbPrimaryField, StringComparison.OrdinalIgnoreCase) Then
             kCol.ReferencedColumn = dbPrimaryField
-            RelVerified = True
+            RelChanged = True
         End If
         If Not kCol.Name.Equals(dbForeignField, StringComparison.OrdinalIgnoreCase) Then
             kCol.Name = dbForeignField
-            RelVerified = True
+            RelChanged = True
         End If
         kCol = Nothing
 
         'Then check the replication state.
         If Key.NotForReplication = KeyInfo.rl_enforcereplication Then
             Key.NotForReplication = Not KeyInfo.rl_enforcereplication
-            RelVerified = True
+            RelChanged = True
         End If
 
         'then check to see if it's enabled
         If Not Key.IsEnabled = KeyInfo.rl_EnforceInsertsUpdates Then
             Key.IsEnabled = KeyInfo.rl_EnforceInsertsUpdates
-            RelVerified = True
+            RelChanged = True
         End If
 
         'Then check the cascade delete flag
         If Not Key.DeleteAction = KeyInfo.rl_CascadeDeletes Then
             Key.DeleteAction = KeyInfo.rl_CascadeDeletes
-            RelVerified = True
+            RelChanged = True
         End If
 
         'Finally compare the cascade update flag.
         If Not Key.UpdateAction = KeyInfo.rl_CascadeUpdates Then
             Key.UpdateAction = KeyInfo.rl_CascadeUpdates
-            RelVerified = True
+            RelChanged = True
         End If
 
-        ' RelVerified tracks changes; the return inverts it, so True means the key already
-        ' matched.
-        Return Not RelVerified
+        ' The return inverts RelChanged, so True means the key already matched.
+        Return Not RelChanged
     End Function
 
     ''' <summary>
@@ -588,17 +586,17 @@ Partial Public Class DatabaseMigrator
     ''' </summary>
     Private Function VerifyTrigger(ByVal triggerItem As Smo.Trigger, ByVal info As TriggerInfo) As Boolean
 
-        Dim trVerified As Boolean = False
+        Dim trChanged As Boolean = False
 
         'Compare the trigger's header and body with the dictionary. The comparisons ignore case.
         If Not triggerItem.TextHeader.Equals(info.tr_PreCreate, StringComparison.OrdinalIgnoreCase) Then
-            trVerified = True
+            trChanged = True
         End If
         If Not triggerItem.TextBody.Equals(info.tr_ProcedureCode, StringComparison.OrdinalIgnoreCase) Then
-            trVerified = True
+            trChanged = True
         End If
 
-        Return Not trVerified
+        Return Not trChanged
     End Function
 
     Private Function VerifyTable(ByVal Tbl As Smo.Table, ByVal TblInfo As TableInfo) As Boolean
@@ -657,7 +655,7 @@ Partial Public Class DatabaseMigrator
 #Region "Declarations"
         Dim IdxCol As Smo.IndexedColumn
         Dim dbIndexDesc As Boolean
-        Dim indexVerified As Boolean = False
+        Dim indexChanged As Boolean = False
         Dim idx_fieldlist As New Generic.List(Of String)
         Dim removeList As New Generic.List(Of String)
 
@@ -666,24 +664,24 @@ Partial Public Class DatabaseMigrator
         'First set the idx as clustered or not clustered depending on its db setting.
         If Not Idx.IsClustered = VidxInfo.vidx_clustered Then
             Idx.IsClustered = VidxInfo.vidx_clustered
-            indexVerified = True
+            indexChanged = True
         End If
 
         'Check to see if idx is unique.
         If Not Idx.IsUnique = VidxInfo.vidx_unique Then
             Idx.IsUnique = VidxInfo.vidx_unique
-            indexVerified = True
+            indexChanged = True
         End If
 
         'Check the fill factor and the pad index factor.
         If Not Idx.FillFactor = VidxInfo.vidx_fillfactor Then
             Idx.FillFactor = Convert.ToByte(VidxInfo.vidx_fillfactor)
             Idx.PadIndex = VidxInfo.vidx_padindex
-            indexVerified = True
+            indexChanged = True
         End If
         If Not Idx.PadIndex = VidxInfo.vidx_padindex Then
             Idx.PadIndex = VidxInfo.vidx_padindex
-            indexVerified = True
+            indexChanged = True
         End If
 
         'Then iterate through each of the fields in the index dataset, set the descending properties and add the
@@ -717,13 +715,13 @@ Partial Public Class DatabaseMigrator
                 IdxCol = Idx.IndexedColumns(idxField.idf_fieldname)
                 If IdxCol.Descending <> dbIndexDesc Then
                     IdxCol.Descending = dbIndexDesc
-                    indexVerified = True
+                    indexChanged = True
                 End If
             Else
                 'Column doesn't exist in the index. Need to add it to the index after setting its ascending/descending flag.
                 IdxCol = New Smo.IndexedColumn(Idx, idxField.idf_fieldname, dbIndexDesc)
                 Idx.IndexedColumns.Add(IdxCol)
-                indexVerified = True
+                indexChanged = True
             End If
 
         Next
@@ -739,11 +737,11 @@ Partial Public Class DatabaseMigrator
         ' rebuilt.
         For Each fieldName In removeList
             Idx.IndexedColumns.Remove(fieldName)
-            indexVerified = True
+            indexChanged = True
         Next
 
         'All the basic things of the index are done. Return the value of index verified.
-        Return Not indexVerified
+        Return Not indexChanged
     End Function
     Private Sub WriteNewLogEntry(ByVal TextToWrite As String, ByVal IsError As Boolean)
 

@@ -118,19 +118,19 @@ Namespace SQL
 		''' <remarks></remarks>
 		Public ReadOnly Property sp_RequireVersion As Boolean
 			Get
-				Dim IsAutoEvent As Boolean = False
+				Dim hasRequireVersionColumn As Boolean = False
 
 				' Indexing a DataRow by a missing column name throws ArgumentException, so the
 				' column is looked up first. The name match ignores case.
 				For Each column As DataColumn In Me.Data.Table.Columns
 					'Find a column named "sp_RequireVersion".  This can be missing
 					If column.ColumnName.ToLower.Equals("sp_requireversion") Then
-						IsAutoEvent = True
+						hasRequireVersionColumn = True
 						Exit For
 					End If
 				Next
 
-				If IsAutoEvent Then
+				If hasRequireVersionColumn Then
 					'Here we have the column, but still need to check for NULL (DBNull).
 					If Data("sp_RequireVersion") Is DBNull.Value Then
 						Return False
