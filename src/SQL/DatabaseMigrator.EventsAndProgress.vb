@@ -627,7 +627,7 @@ Namespace SQL
                 ' VB's "/" divides as Double, so there is no integer truncation here.
                 ' Convert.ToInt32 then rounds half to even: 37 of 120 is 30.83 percent and becomes
                 ' 31, and 1 of 200 is 0.5 and becomes 0.
-                x = Convert.ToInt32((Convert.ToDouble(_ProgressPointer / _ProgressMax)) * 100.0)
+                x = Convert.ToInt32((_ProgressPointer / _ProgressMax) * 100.0)
                 ' The pointer can pass the maximum if more steps are counted than
                 ' SetMaxForMdDeployment allowed for, so the result is capped at 100.
                 If x > 100 Then

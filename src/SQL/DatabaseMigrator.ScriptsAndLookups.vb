@@ -293,9 +293,6 @@ Namespace SQL
 
       OnPreDeployScriptExecutionStarted(Me, EventArgs.Empty)
 
-
-      Dim scriptInfo As New ScriptInfo(Nothing)
-
       ScriptsView = _ProfileScriptsDS.Tables(0).DefaultView
       ' This overload also filters on sc_db_ToExecuteOn, so only scripts for this one database
       ' run.
@@ -442,15 +439,13 @@ Namespace SQL
 
     Private Function FindDatabaseName(dbPk As Integer) As String
       Dim dbInfo As DatabaseInfo
-      Dim dbName As String
 
       For Each dbRow As DataRow In _DatabasesDS.Tables(0).Rows
         dbInfo = New DatabaseInfo(dbRow)
         If dbInfo.db_pk = dbPk Then
           ' The dictionary indexer throws KeyNotFoundException when db_name has no entry in
           ' _DatabaseNames.
-          dbName = _DatabaseNames(dbInfo.db_name)
-          Return dbName
+          Return _DatabaseNames(dbInfo.db_name)
         End If
       Next
 

@@ -402,7 +402,7 @@ Partial Public Class DatabaseMigrator
         Try
             'Set the FileGroup
             Dim fgRow As DataRow = _
-            CType(_FileGroupsDS.Tables(0).Select("fg_pk=" & TblInfo.tbl_filegroup)(0), DataRow)
+            _FileGroupsDS.Tables(0).Select("fg_pk=" & TblInfo.tbl_filegroup)(0)
             Dim fgInfo As FileGroupInfo = New FileGroupInfo(fgRow)
             newSmoTable.FileGroup = fgInfo.fg_name
         Catch fgex As Exception

@@ -601,7 +601,7 @@ Namespace SQL
             ' transaction, so no rows change while they are copied.
             sbCopySql.Append(" FROM " & TblInfo.tbl_schema & "." & TblInfo.tbl_name & " WITH (HOLDLOCK TABLOCKX)') ")
             If foundIdentityCol Then
-                sbCopySql.Append("SET IDENTITY_INSERT " & TblInfo.tbl_schema & ".Tmp_" & TblInfo.tbl_name.ToString & " OFF")
+                sbCopySql.Append("SET IDENTITY_INSERT " & TblInfo.tbl_schema & ".Tmp_" & TblInfo.tbl_name & " OFF")
             End If
 
             Return sbCopySql.ToString
