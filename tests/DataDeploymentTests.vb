@@ -3,7 +3,7 @@ Imports Microsoft.SqlServer.Management.Common
 Imports VelmeNex.ZennoRia.DBEngine.Deployment
 Imports VelmeNex.ZennoRia.DBEngine.SQL
 
-''' <summary>Issue 7: deploying a package's data sets after the meta-data, or on their own.</summary>
+''' <summary>Deploying a package's data sets after the meta-data, or on their own.</summary>
 Public Class DataDeploymentTests
 
     ''' <summary>Writes a data file as DeployDataSQLFromFile reads it: the record count, then each record's values in field order.</summary>

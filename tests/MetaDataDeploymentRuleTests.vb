@@ -3,7 +3,7 @@ Imports Microsoft.SqlServer.Management.Common
 Imports Microsoft.SqlServer.Management.Smo
 Imports VelmeNex.ZennoRia.DBEngine.SQL
 
-' Issue 6: the rules the meta-data deployment rests on.
+' The rules the meta-data deployment rests on.
 Partial Public Class MetaDataDeploymentTests
 
     <Fact>

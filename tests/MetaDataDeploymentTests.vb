@@ -6,7 +6,7 @@ Imports Microsoft.SqlServer.Management.Smo
 Imports VelmeNex.ZennoRia.DBEngine.SQL
 Imports VelmeNex.ZennoRia.DBEngine.Deployment
 
-''' <summary>Issue 6: deploying a package's meta-data, first and again (the jobs).</summary>
+''' <summary>Deploying a package's meta-data, first and again.</summary>
 Public Class MetaDataDeploymentTests
 
     Private Const Done As String = "The meta data conversion to the SQL Server has been completed."

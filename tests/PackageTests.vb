@@ -1,7 +1,7 @@
 Imports VelmeNex.ZennoRia.DBEngine.SQL
 Imports VelmeNex.ZennoRia.DBEngine.Deployment
 
-''' <summary>Issue 3: the wizard checks a package on its first page, and DatabaseMigrator reads its names and data sets.</summary>
+''' <summary>The wizard checks a package on its first page, and DatabaseMigrator reads its names and data sets.</summary>
 Public Class PackageTests
 
     <Fact>

@@ -2,10 +2,10 @@ Imports Microsoft.SqlServer.Management.Common
 Imports VelmeNex.ZennoRia.DBEngine.SQL
 Imports VelmeNex.ZennoRia.DBEngine.Deployment
 
-''' <summary>Issue 4: finding and reaching a SQL Server, from the wizard and from DatabaseMigrator.</summary>
+''' <summary>Finding and reaching a SQL Server, from the wizard and from DatabaseMigrator.</summary>
 Public Class ServerTests
 
-    ''' <summary>Also issue 5, job 1: the search runs once, under the wait window, and selects the first server found.</summary>
+    ''' <summary>The search runs once, under the wait window, and selects the first server found.</summary>
     <Fact>
     Public Sub TheServerDropDownListsThisMachinesServerOnce()
         Dim wizard As MDDeployMain = OpenWizard(BuildPackage())

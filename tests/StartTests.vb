@@ -1,6 +1,6 @@
 Imports VelmeNex.ZennoRia.DBEngine.Deployment
 
-''' <summary>Issue 2: the program starts on the wizard's package page.</summary>
+''' <summary>The program starts on the wizard's package page.</summary>
 Public Class StartTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Imports VelmeNex.ZennoRia.DBEngine.Deployment
 
-''' <summary>Issue 5: the deployment wizard page by page, its settings in the registry, and the error dialog.</summary>
+''' <summary>The deployment wizard page by page, its settings in the registry, and the error dialog.</summary>
 Public Class WizardTests
 
     <Fact>
